@@ -5,7 +5,7 @@ Partial Public Class RVMain
     Inherits System.Windows.Forms.Form
 
 
-    Private Sub CopyPathToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub CopyPathToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles CopyPathToolStripMenuItem.Click
         If Not BusyLoading Then
             Try
                 Dim CustomClipboardData = New DataObject()
@@ -23,7 +23,7 @@ Partial Public Class RVMain
         End If
     End Sub
 
-    Private Sub AlphaTransparentToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub AlphaTransparentToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles AlphaTransparentToolStripMenuItem.Click
         If Not BusyLoading Then
             If Me.AlphaTransparent = True Then
                 Me.AlphaTransparentToolStripMenuItem.Checked = False
@@ -51,7 +51,7 @@ Partial Public Class RVMain
     End Sub
 
 
-    Private Sub FullScrToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub FullScrToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles FullScrToolStripMenuItem.Click
         If Not BusyLoading Then
             If Me.FullScrMode = True Then
                 Me.FullScrToolStripMenuItem.Checked = False
@@ -163,9 +163,10 @@ Partial Public Class RVMain
                 FreeImage.UnloadEx(bmp)
                 Pause(50)
                 ' With True as the second argument, the image stays on the clipboard after the
-                ' application exits.
-                Clipboard.SetDataObject(img, True)
-                img.Dispose()
+                ' application exits. The Bitmap format is named, as Mono files a bare object under
+                ' its type's name, which no reader asks for; and img is left undisposed, as Mono's
+                ' clipboard keeps this very bitmap to hand it to whoever asks for it.
+                Clipboard.SetDataObject(New DataObject(DataFormats.Bitmap, img), True)
             Catch ex2 As Exception
 
             End Try
@@ -629,7 +630,7 @@ Partial Public Class RVMain
         Cursor.Current = Cursors.Default
     End Sub
 
-    Private Sub MetadataRemToolStripMenuItemALL_Click(sender As System.Object, e As System.EventArgs)
+    Private Sub MetadataRemToolStripMenuItemALL_Click(sender As System.Object, e As System.EventArgs) Handles MetadataRemToolStripMenuItemALL.Click
 
         Dim msgboxanswer As DialogResult
         msgboxanswer = MessageBox.Show("Remove Metadata From:" & Chr(13) & Me.Nfilename & Chr(13) & Chr(13) & "NOTE:" & Chr(13) & "This might not remove all the metadata from TIFF-based RAW file such as DNG, CR2, NEF, etc. The orientation of some images may change." & Chr(13) & Chr(13) & "The ICC Profile and The JPEG APP14 are also deleted this may affect the image appearance.", "Confirm Remove Metadata", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
@@ -661,9 +662,9 @@ Partial Public Class RVMain
             Try
                 Dim proc As New Process()
 
-                ' The tool path is quoted so that a path containing spaces is passed as one
-                ' argument.
-                Dim StartInfo As New ProcessStartInfo(DoubleQuoteString(Me.exiftoolPath), argument)
+                ' The tool's path is passed as it is: a program name in quotes cannot be started
+                ' under Mono, and the file name alone needs none.
+                Dim StartInfo As New ProcessStartInfo(Me.exiftoolPath, argument)
                 StartInfo.UseShellExecute = False
                 StartInfo.CreateNoWindow = True ' True = Hide Console Window
                 StartInfo.RedirectStandardOutput = False
@@ -686,7 +687,7 @@ Partial Public Class RVMain
     End Sub
 
 
-    Private Sub MetadataRemToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub MetadataRemToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles MetadataRemToolStripMenuItem.Click
 
         Dim msgboxanswer As DialogResult
         msgboxanswer = MessageBox.Show("Remove Metadata From:" & Chr(13) & Me.Nfilename & Chr(13) & Chr(13) & "NOTE:" & Chr(13) & "This might not remove all the metadata from TIFF-based RAW file such as DNG, CR2, NEF, etc. The orientation of some images may change." & Chr(13) & Chr(13) & "Also, The ICC Profile and The JPEG APP14 are not deleted since they may affect the image appearance if deleted.", "Confirm Remove Metadata", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
@@ -716,7 +717,7 @@ Partial Public Class RVMain
             Try
                 Dim proc As New Process()
 
-                Dim StartInfo As New ProcessStartInfo(DoubleQuoteString(Me.exiftoolPath), argument)
+                Dim StartInfo As New ProcessStartInfo(Me.exiftoolPath, argument)
                 StartInfo.UseShellExecute = False
                 StartInfo.CreateNoWindow = True ' True = Hide Console Window
                 StartInfo.RedirectStandardOutput = False
@@ -741,7 +742,7 @@ Partial Public Class RVMain
     ''' This runs on the worker thread. Cancellation is only seen after CheckForExifTool returns,
     ''' and exceptions are swallowed, so e.Result is left unset on failure.
     ''' </summary>
-    Private Sub BackgroundWorker1_DoWork(sender As System.Object, e As System.ComponentModel.DoWorkEventArgs)
+    Private Sub BackgroundWorker1_DoWork(sender As System.Object, e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundWorker1.DoWork
         Try
             e.Result = CheckForExifTool()
             If BackgroundWorker1.CancellationPending Then

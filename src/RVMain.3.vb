@@ -39,7 +39,7 @@ Partial Public Class RVMain
             ' -m skips minor errors, -q removes informational messages, and -groupHeadings puts a
             ' "---- Group ----" line before each group of tags. The parser below uses those
             ' heading lines to know which section a tag belongs to.
-            Dim psi As New ProcessStartInfo(QuotedExiftoolPath, " -m -q -groupHeadings " & QuotedFileName)
+            Dim psi As New ProcessStartInfo(ExiftoolPath, " -m -q -groupHeadings " & QuotedFileName)
             ' UseShellExecute must be False for RedirectStandardOutput and StandardOutputEncoding
             ' to take effect.
             psi.UseShellExecute = False

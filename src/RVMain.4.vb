@@ -54,7 +54,7 @@ Partial Public Class RVMain
             ' The -m option ignores minor errors and -q suppresses progress messages.
             ' -groupHeadings emits "---- Group ----" header lines, which are filtered out below.
             Dim myProcessStartInfo As ProcessStartInfo = _
-                New ProcessStartInfo(DoubleQuoteString(exiftoolPath), " -m -q -groupHeadings " + DoubleQuoteString(FileName))
+                New ProcessStartInfo(exiftoolPath, " -m -q -groupHeadings " + DoubleQuoteString(FileName))
             myProcessStartInfo.UseShellExecute = False
             myProcessStartInfo.CreateNoWindow = True
             ' UTF-8 is set so non-ASCII tag values are not decoded with the console code page.

@@ -121,6 +121,7 @@ Partial Public Class RVMain
 
                 If ZoomToFit Then
                     Dim Scaled As FIBITMAP = FreeImage.Rescale(Fimage, maxWidth, maxHeight, ResampleFilter)
+                    FreeImage.UnloadEx(Fimage)
                     Fimage = FreeImage.Clone(Scaled)
                     FreeImage.UnloadEx(Scaled)
                 ElseIf Width * Height > maxWidth * maxHeight Then

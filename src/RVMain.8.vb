@@ -248,24 +248,24 @@ Partial Public Class RVMain
     End Sub
 
     ''' <summary>
-    ''' Each option is written only when it differs from the stored value, so an unchanged settings
-    ''' file is not rewritten.
+    ''' Each option is written only when it differs from the stored value, read with the default
+    ''' RVMain_Load uses, so an unchanged settings file is not rewritten.
     ''' </summary>
     Private Sub RVMain_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         ' save our profiles
-        If ini.ReadBoolean("Settings", "PNGAlphaW") <> AlphaTransparent Then ini.Write("Settings", "PNGAlphaW", AlphaTransparent)
+        If ini.ReadBoolean("Settings", "PNGAlphaW", True) <> AlphaTransparent Then ini.Write("Settings", "PNGAlphaW", AlphaTransparent)
         If ini.ReadBoolean("Settings", "FullScr") <> FullScrMode Then ini.Write("Settings", "FullScr", FullScrMode)
-        If ini.ReadBoolean("Settings", "Loop") <> LoopMode Then ini.Write("Settings", "Loop", LoopMode)
-        If ini.ReadBoolean("Settings", "ShowFileinfo") <> showscreenifo Then ini.Write("Settings", "ShowFileinfo", showscreenifo)
+        If ini.ReadBoolean("Settings", "Loop", True) <> LoopMode Then ini.Write("Settings", "Loop", LoopMode)
+        If ini.ReadBoolean("Settings", "ShowFileinfo", True) <> showscreenifo Then ini.Write("Settings", "ShowFileinfo", showscreenifo)
         If ini.ReadBoolean("Settings", "Zoom") <> ZoomAllRequest Then ini.Write("Settings", "Zoom", ZoomAllRequest)
         If ini.ReadString("Settings", "Ssize") <> SaveSize Then ini.Write("Settings", "Ssize", SaveSize)
         If ini.ReadInteger("Settings", "Scolor") <> ScreentxtColor Then ini.Write("Settings", "Scolor", ScreentxtColor)
         If ini.ReadString("Settings", "OpenPath") <> CurrentPath Then ini.Write("Settings", "OpenPath", CurrentPath)
     End Sub
 
-    Private Sub PicAnimate_GotFocus(sender As Object, e As System.EventArgs) Handles PicAnimate.GotFocus
+    Private Sub PicAnimate_GotFocus(sender As Object, e As System.EventArgs) Handles PicAnimate.GotFocus, Me.GotFocus
         Try
-            ' Focus returning to the picture closes RVMeta. Any failure there is ignored.
+            ' Focus returning to the picture or the window closes RVMeta. Any failure there is ignored.
             RVMeta.Close()
         Catch ex As Exception
 
@@ -445,7 +445,7 @@ Partial Public Class RVMain
         End If
     End Sub
 
-    Private Sub DeleteImgToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs)
+    Private Sub DeleteImgToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs) Handles DeleteImgToolStripMenuItem.Click
         DeleteFile(Nfilename)
     End Sub
 

@@ -358,7 +358,10 @@ NoRes:
                                                                 "-exif:ModifyDate= -exif:ImageUniqueID=  -CompositeImage= -CompositeImageCount= -CompositeImageExposureTimes= -TileWidth= -TileLength= -Trailer= " +
                                                                 "-PreviewImage= -Comment=  -xmp:all= -IPTC:all= -JFIF:all= -MPF:All= -Trailer:All= -makernotes:all= " +
                                                                 "-QuickTime:All= -photoshop:all= Unsafe:all= "
-                                        ExiftAdd = ExifToolAddCmdStr(Nfilename, exiftoolPath, False)
+                                        ' The tags to copy are listed from the tag source too:
+                                        ' after a save over the original, Nfilename already holds
+                                        ' the new image, and only the sidecar has its tags.
+                                        ExiftAdd = ExifToolAddCmdStr(StartPicItem, exiftoolPath, False)
                                         ' With -TagsFromFile, tags are copied from the original
                                         ' (or its sidecar) into the new file. The -TAG= entries
                                         ' clear tags that describe the old pixels or file layout,
@@ -369,9 +372,10 @@ NoRes:
 
                                         Dim ExifToolreplaceProcess As Process = New Process()
                                         Try
-                                            ' The executable path is quoted so a folder name with
-                                            ' spaces stays one argument.
-                                            Dim psiReplace As New ProcessStartInfo(DoubleQuoteString(exiftoolPath), myCommand)
+                                            ' The executable path is passed unquoted: as the file
+                                            ' name it needs no quotes, and Mono cannot start a
+                                            ' quoted one.
+                                            Dim psiReplace As New ProcessStartInfo(exiftoolPath, myCommand)
                                             psiReplace.UseShellExecute = False
                                             psiReplace.CreateNoWindow = True
                                             psiReplace.RedirectStandardOutput = True
@@ -443,7 +447,7 @@ NoRes:
 
                                             Dim ExifTooladdProcess As Process = New Process()
                                             Try
-                                                Dim psiAdd As New ProcessStartInfo(DoubleQuoteString(exiftoolPath), myCommand)
+                                                Dim psiAdd As New ProcessStartInfo(exiftoolPath, myCommand)
                                                 psiAdd.UseShellExecute = False
                                                 psiAdd.CreateNoWindow = True
                                                 psiAdd.RedirectStandardOutput = True
@@ -555,7 +559,7 @@ NoRes:
     ''' Copies only when saving is enabled, no load is in progress and no animation is shown.
     ''' BusyLoading blocks a second copy or load while this one runs.
     ''' </summary>
-    Private Sub CopyToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub CopyToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles CopyToolStripMenuItem.Click
         If SaveImageToolStripMenuItem.Enabled = True Then
             If BusyLoading = False Then
                 If PicAnimate.Visible = False Then
