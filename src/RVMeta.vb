@@ -41,9 +41,10 @@ Public Class RVMeta
         ' Metainfo joins its lines with CRLF, CR or LF; the text box is given CRLF throughout.
         MetaText.Text = RVMain.Metainfo.Replace(vbCrLf, vbLf).Replace(vbCr, vbLf).Replace(vbLf, vbCrLf)
         MetaText.Select(0, 0)
-        Dim TextSize As Size = TextRenderer.MeasureText(MetaText.Text, MetaText.Font)
+        Dim TextWidth As Integer = TextRenderer.MeasureText(MetaText.Text, MetaText.Font).Width
+        Dim TextHeight As Integer = MetaText.Lines.Length * MetaText.Font.Height
         Dim Area As Rectangle = Screen.PrimaryScreen.WorkingArea
-        Me.ClientSize = New Size(Math.Min(TextSize.Width + 40, Area.Width - 40), Math.Min(TextSize.Height + 40, Area.Height - 40))
+        Me.ClientSize = New Size(Math.Min(TextWidth + 40, Area.Width - 40), Math.Min(TextHeight + 40, Area.Height - 40))
     End Sub
 
     ''' <summary>
