@@ -89,15 +89,7 @@ Partial Public Class RVMain
         ArrLoadedFNames.Clear()
         ArrImages.Clear()
         If Not System.IO.File.Exists(Nfilename) Then
-            If ArrDirectoryFNames.Count = 0 Then
-                Nfilename = ""
-                CurrentImage = NoImage
-                WeGotERROR = False
-                PicAnimate.Visible = False
-                Me.Refresh()
-                Exit Sub
-            End If
-            Nfilename = ArrDirectoryFNames(0).ToString
+            Nfilename = If(ArrDirectoryFNames.Count = 0, "", ArrDirectoryFNames(0).ToString)
         End If
         BusyLoading = True
         Go()

@@ -27,7 +27,6 @@ Partial Public Class RVMain
         While ExiftoolPath.Contains(ChrW(34))
             ExiftoolPath = ExiftoolPath.Replace(ChrW(34), "")
         End While
-        Dim QuotedExiftoolPath As String = ChrW(34) & ExiftoolPath & ChrW(34)
         ' Both checks use the paths without quotes, because File.Exists would not find a name that
         ' contains the quote characters.
         If File.Exists(FileName) = False Or File.Exists(ExiftoolPath) = False Then
