@@ -27,35 +27,26 @@ Public Class KeysTests
     End Sub
 
     <Fact>
-    Public Sub SlideshowStepsEachTickAndAKeyStopsIt()
-        Using View As New Viewer(ThreeImages(), "a.png")
+    Public Sub SlideshowStepsEachTickWrapsOnlyWithLoopAndAKeyStopsIt()
+        Using View As New Viewer(ThreeImages(), "b.png")
             Dim Timer1 As Timer = CType(View("Timer1"), Timer)
             View("LoopMode") = True
             View.Click("ToolStripMenuItem1")
             Assert.True(Timer1.Enabled)
             View.Call("Timer1_Tick", Timer1, EventArgs.Empty)
-            Assert.Equal("b.png", View.Shown)
+            Assert.Equal("c.png", View.Shown)
+            View.Call("Timer1_Tick", Timer1, EventArgs.Empty)
+            Assert.Equal("a.png", View.Shown)
             Assert.True(Timer1.Enabled)
             Assert.Equal(7000, Timer1.Interval)
 
             View.Key(Keys.F8)
             Assert.False(Timer1.Enabled)
-            Assert.Equal("b.png", View.Shown)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub SlideshowWrapsWithLoopAndStopsAtTheEndWithout()
-        Using View As New Viewer(ThreeImages(), "c.png")
-            Dim Timer1 As Timer = CType(View("Timer1"), Timer)
-            View("LoopMode") = True
-            View.Click("ToolStripMenuItem1")
-            View.Call("Timer1_Tick", Timer1, EventArgs.Empty)
             Assert.Equal("a.png", View.Shown)
-            Assert.True(Timer1.Enabled)
 
             View("LoopMode") = False
             View.Form.Nfilename = Path.Combine(View.Folder, "c.png")
+            View.Click("ToolStripMenuItem1")
             View.Call("Timer1_Tick", Timer1, EventArgs.Empty)
             Assert.Equal("c.png", View.Shown)
             Assert.False(Timer1.Enabled)
