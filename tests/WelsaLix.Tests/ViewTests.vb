@@ -153,7 +153,9 @@ Public Class ViewTests
     Public Sub SettingsChangedInOneRunAreReadBackByTheNext()
         Dim Folder As String = NewFolder()
         Make(Folder, "a.png", 10, 10, Color.Red)
+        Dim IniPath As String
         Using View As New Viewer(Folder, "a.png")
+            IniPath = View.IniPath
             ' RVMain_Load's defaults: Loop and Show Filename on, Full Screen off.
             View("LoopMode") = True
             View("showscreenifo") = True
@@ -168,7 +170,7 @@ Public Class ViewTests
             View.Call("OnFormClosing", New FormClosingEventArgs(CloseReason.UserClosing, False))
         End Using
 
-        Dim Saved As New belronex.ini.Files.IniReader(Path.Combine(Path.GetDirectoryName(Folder), Path.GetFileName(Folder) & ".ini"))
+        Dim Saved As New belronex.ini.Files.IniReader(IniPath)
         Assert.False(Saved.ReadBoolean("Settings", "Loop", True))
         Assert.False(Saved.ReadBoolean("Settings", "ShowFileinfo", True))
         Assert.True(Saved.ReadBoolean("Settings", "FullScr", False))
