@@ -142,17 +142,17 @@ Namespace Global.FreeImageAPI
         End Function
 
         ''' <summary>
-        ''' Copies the bitmap into a new GDI+ bitmap: 24-bit images stay 24-bit RGB, all others
-        ''' become 32-bit ARGB, so that their transparency is kept.
+        ''' Copies the bitmap into a new 32-bit ARGB GDI+ bitmap, which keeps any transparency.
+        ''' Every image is handed over at 32 bits: Mono's libgdiplus puts nothing on screen for a
+        ''' double-buffered paint that draws a 24-bit bitmap over the whole window.
         ''' </summary>
         Public Shared Function GetBitmap(dib As FIBITMAP) As Bitmap
-            Dim bpp As UInteger = If(GetImageType(dib) = FREE_IMAGE_TYPE.FIT_BITMAP AndAlso GetBPP(dib) = 24UI, 24UI, 32UI)
-            Dim source As FIBITMAP = If(bpp = 24UI, dib, ConvertTo32Bits(dib))
-            Dim result As New Bitmap(CInt(GetWidth(source)), CInt(GetHeight(source)), If(bpp = 24UI, PixelFormat.Format24bppRgb, PixelFormat.Format32bppArgb))
+            Dim source As FIBITMAP = ConvertTo32Bits(dib)
+            Dim result As New Bitmap(CInt(GetWidth(source)), CInt(GetHeight(source)), PixelFormat.Format32bppArgb)
             Dim data As BitmapData = result.LockBits(New Rectangle(0, 0, result.Width, result.Height), ImageLockMode.WriteOnly, result.PixelFormat)
-            FreeImage_ConvertToRawBits(data.Scan0, source, data.Stride, bpp, &HFF0000UI, &HFF00UI, &HFFUI, True)
+            FreeImage_ConvertToRawBits(data.Scan0, source, data.Stride, 32UI, &HFF0000UI, &HFF00UI, &HFFUI, True)
             result.UnlockBits(data)
-            If bpp = 32UI Then Unload(source)
+            Unload(source)
             Return result
         End Function
     End Class

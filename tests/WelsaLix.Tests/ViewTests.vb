@@ -22,6 +22,22 @@ Public Class ViewTests
     End Sub
 
     <Fact>
+    Public Sub ImageThatFillsTheWindowIsDrawnOnTheDisplayWithItsName()
+        Dim Folder As String = NewFolder()
+        Make(Folder, "full.jpg", 400, 300, Color.Red)
+        Using View As New Viewer(Folder, "full.jpg")
+            View.Form.Size = New Size(400, 300)
+            View("showscreenifo") = True
+            View.Form.Rescan(Folder)
+            Using Shot As Bitmap = View.OnScreen()
+                Assert.True(Shot.GetPixel(200, 150).R > 240 AndAlso Shot.GetPixel(200, 150).G < 15)
+                ' The name is drawn in GreenYellow over the red picture, at the top left.
+                Assert.Contains(Enumerable.Range(5, 60).SelectMany(Function(x) {Shot.GetPixel(x, 10), Shot.GetPixel(x, 12)}), Function(c) c.G > 150)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CorruptFileShowsNothingAndSetsTheError()
         Dim Folder As String = NewFolder()
         File.WriteAllBytes(Path.Combine(Folder, "broken.jpg"), Enumerable.Repeat(CByte(7), 3000).ToArray())

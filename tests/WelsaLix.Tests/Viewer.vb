@@ -116,6 +116,22 @@ Public NotInheritable Class Viewer
         End While
     End Sub
 
+    ''' <summary>
+    ''' Shows the window on the display, double-buffered as RVMain_Load sets it (Load itself
+    ''' left out), and returns what the display then shows of it.
+    ''' </summary>
+    Public Function OnScreen() As Bitmap
+        GetType(Form).GetEvent("Load").RemoveEventHandler(Form, [Delegate].CreateDelegate(GetType(EventHandler), Form, GetType(RVMain).GetMethod("RVMain_Load", Members)))
+        [Call]("SetStyle", ControlStyles.AllPaintingInWmPaint Or ControlStyles.UserPaint Or ControlStyles.DoubleBuffer, True)
+        Form.Show()
+        Form.Pause(1000)
+        Dim Shot As New Bitmap(Form.Width, Form.Height)
+        Using g As Graphics = Graphics.FromImage(Shot)
+            g.CopyFromScreen(Form.Location, Point.Empty, Form.Size)
+        End Using
+        Return Shot
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         SetDefaultInstance("RVMeta", Nothing)
         SetDefaultInstance("RVMain", Nothing)
