@@ -397,6 +397,8 @@ Partial Public Class RVMain
                     If fontSize.Width < Me.Width Then
                         g.DrawString(tmsg, txtFont, sb, myX, myY)
                     End If
+                    txtFont.Dispose()
+                    sb.Dispose()
                 End If
             Catch ex As Exception
             End Try
@@ -447,6 +449,7 @@ Partial Public Class RVMain
                             Try
                                 Dim sb As New SolidBrush(InvertMeAColour(BackColor))
                                 g.DrawString(tmsg, drawFont, sb, myX, myY)
+                                sb.Dispose()
                                 Exit Select
                             Catch ex As Exception
                             End Try
@@ -464,6 +467,7 @@ Partial Public Class RVMain
                         Case Else
                             g.DrawString(tmsg, drawFont, Brushes.GreenYellow, myX, myY)
                     End Select
+                    drawFont.Dispose()
                 Catch ex As Exception
                 End Try
 
@@ -676,6 +680,7 @@ Partial Public Class RVMain
                 ' This blocks the UI thread until ExifTool exits. The image and its metadata are
                 ' then reloaded from the rewritten file.
                 proc.WaitForExit() 'Wait For The Process To Finish
+                proc.Dispose()
                 Me.ForceRefresh = True
                 Me.BusyLoading = True
                 Go()
@@ -727,6 +732,7 @@ Partial Public Class RVMain
 
                 proc.Start() 'Start The Process
                 proc.WaitForExit() 'Wait For The Process To Finish
+                proc.Dispose()
                 Me.ForceRefresh = True
                 Me.BusyLoading = True
                 Go()

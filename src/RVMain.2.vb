@@ -124,10 +124,9 @@ Partial Public Class RVMain
                                 ' "sea", rejoined with ";".
                                 Dim arrTmpKeywordList As String() = _tmpKeywordList.Split(New Char() {",", ";", "="})
                                 For Each sLine In arrTmpKeywordList
-                                    ' Dedupe is by substring, not whole token, so a keyword
-                                    ' already contained in an earlier one is not added again. An
-                                    ' empty token always counts as present, so it is never added.
-                                    If _tmpKeywordListAll.Contains(sLine.Trim) = False Then
+                                    ' Dedupe is by whole keyword, so one already in the list is
+                                    ' not added again. An empty token is never added.
+                                    If sLine.Trim <> "" AndAlso _tmpKeywordListAll.Split(";"c).Contains(sLine.Trim) = False Then
                                         If _tmpKeywordListAll = "" Then
                                             _tmpKeywordListAll = sLine.Trim
                                         Else
@@ -162,7 +161,7 @@ Partial Public Class RVMain
                             End Try
                         End If
                         '*****XMP Date Created*****
-                        If line.StartsWith("Date Created") Then
+                        If foundXMP = True AndAlso line.StartsWith("Date Created") Then
                             Try
                                 Dim sTMP As String = ""
                                 Dim words As String() = line.Split(New Char() {":"})
@@ -202,7 +201,7 @@ Partial Public Class RVMain
                                 Dim _tmpKeywordList As String = sTMP
                                 Dim arrTmpKeywordList As String() = _tmpKeywordList.Split(New Char() {",", ";", "="})
                                 For Each sLine In arrTmpKeywordList
-                                    If _tmpKeywordListAll.Contains(sLine.Trim) = False Then
+                                    If sLine.Trim <> "" AndAlso _tmpKeywordListAll.Split(";"c).Contains(sLine.Trim) = False Then
                                         If _tmpKeywordListAll = "" Then
                                             _tmpKeywordListAll = sLine.Trim
                                         Else
@@ -234,7 +233,7 @@ Partial Public Class RVMain
                                 Dim _tmpKeywordList As String = sTMP
                                 Dim arrTmpKeywordList As String() = _tmpKeywordList.Split(New Char() {",", ";", "="})
                                 For Each sLine In arrTmpKeywordList
-                                    If _tmpKeywordListAll.Contains(sLine.Trim) = False Then
+                                    If sLine.Trim <> "" AndAlso _tmpKeywordListAll.Split(";"c).Contains(sLine.Trim) = False Then
                                         If _tmpKeywordListAll = "" Then
                                             _tmpKeywordListAll = sLine.Trim
                                         Else

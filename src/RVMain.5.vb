@@ -108,8 +108,8 @@ Partial Public Class RVMain
     Public Function ByteArrayToImage(ByVal byteArrayIn As Byte()) As Image
         Try
             Dim ms As New IO.MemoryStream(byteArrayIn)
+            ' The stream is left open: the image reads from it for as long as it lives.
             Dim returnImage As Image = Image.FromStream(ms)
-            ms.Dispose()
             Return returnImage
         Catch ex As Exception
             Return Nothing
@@ -337,7 +337,7 @@ Partial Public Class RVMain
 
         ' Returns the first codec whose FormatID equals the format's Guid, or Nothing when none
         ' matches.
-        Dim codecs As ImageCodecInfo() = ImageCodecInfo.GetImageDecoders()
+        Dim codecs As ImageCodecInfo() = ImageCodecInfo.GetImageEncoders()
 
         Dim codec As ImageCodecInfo
         For Each codec In codecs

@@ -16,7 +16,7 @@ Partial Public Class RVMain
             If Fimage.IsNull = False Then
                 Dim ColDepth As FREE_IMAGE_COLOR_DEPTH
                 If FreeImage.GetImageType(Fimage) = FREE_IMAGE_TYPE.FIT_UNKNOWN Then
-                    Fimage.SetNull()
+                    FreeImage.UnloadEx(Fimage)
                     Return Fimage
                 End If
 
@@ -24,12 +24,14 @@ Partial Public Class RVMain
                     ' Pictures with transparency keep an alpha channel by going to 32 bits.
                     If FreeImage.IsTransparent(Fimage) = False Then
                         ColDepth = FREE_IMAGE_COLOR_DEPTH.FICD_24_BPP
-                        Fimage = FreeImage.ConvertColorDepth(Fimage, ColDepth, True)
-                        Fimage = FreeImage.ConvertTo24Bits(Fimage)
+                        Dim Converted As FreeImageAPI.FIBITMAP = FreeImage.ConvertColorDepth(Fimage, ColDepth, True)
+                        Fimage = FreeImage.ConvertTo24Bits(Converted)
+                        FreeImage.Unload(Converted)
                     Else
                         ColDepth = FREE_IMAGE_COLOR_DEPTH.FICD_32_BPP
-                        Fimage = FreeImage.ConvertColorDepth(Fimage, ColDepth, True)
-                        Fimage = FreeImage.ConvertTo32Bits(Fimage)
+                        Dim Converted As FreeImageAPI.FIBITMAP = FreeImage.ConvertColorDepth(Fimage, ColDepth, True)
+                        Fimage = FreeImage.ConvertTo32Bits(Converted)
+                        FreeImage.Unload(Converted)
                     End If
                 End If
 
@@ -37,8 +39,9 @@ Partial Public Class RVMain
                 ' show them.
                 If CUInt(FreeImage.GetBPP(Fimage)) > 32 Or FreeImage.GetImageType(Fimage) = FREE_IMAGE_TYPE.FIT_BITMAP = False Then
                     ColDepth = FREE_IMAGE_COLOR_DEPTH.FICD_24_BPP
-                    Fimage = FreeImage.ConvertColorDepth(Fimage, ColDepth, True)
-                    Fimage = FreeImage.ConvertTo24Bits(Fimage)
+                    Dim Converted As FreeImageAPI.FIBITMAP = FreeImage.ConvertColorDepth(Fimage, ColDepth, True)
+                    Fimage = FreeImage.ConvertTo24Bits(Converted)
+                    FreeImage.Unload(Converted)
                 End If
 
                 If FreeImage.GetImageType(Fimage) <> FREE_IMAGE_TYPE.FIT_BITMAP Then
@@ -48,7 +51,7 @@ Partial Public Class RVMain
                 ' Anything still not a bitmap of 32 bits or less is returned as null, so the
                 ' caller drops it.
                 If CUInt(FreeImage.GetBPP(Fimage)) > 32 Or FreeImage.GetImageType(Fimage) = FREE_IMAGE_TYPE.FIT_BITMAP = False Then
-                    Fimage.SetNull()
+                    FreeImage.UnloadEx(Fimage)
                 End If
 
                 If Fimage.IsNull Then
@@ -58,7 +61,7 @@ Partial Public Class RVMain
 
         Catch ex As Exception
             ' Any failure returns a null handle instead of throwing.
-            Fimage.SetNull()
+            FreeImage.UnloadEx(Fimage)
         End Try
         Return Fimage
     End Function

@@ -81,7 +81,7 @@ Partial Public Class RVMain
                         Dim WIC_IsFullDepth As Boolean
                         Dim Firstbmp As BitmapSource
                         Dim UseBmp As BitmapSource
-                        Using srcStream As Stream = New FileStream(Nfilename, FileMode.Open, FileAccess.Read, FileShare.Read)
+                        Using srcStream As Stream = New FileStream(ThePath, FileMode.Open, FileAccess.Read, FileShare.Read)
                             Dim decoder = New JpegBitmapDecoder(srcStream, BitmapCreateOptions.None, BitmapCacheOption.None)
                             Firstbmp = decoder.Frames(0)
                             Dim WICBitDepth As Integer = 0
@@ -368,7 +368,7 @@ Partial Public Class RVMain
                         Dim WIC_IsFullDepth As Boolean
                         Dim Firstbmp As BitmapSource
                         Dim UseBmp As BitmapSource
-                        Using srcStream As Stream = New FileStream(Nfilename, FileMode.Open, FileAccess.Read, FileShare.Read)
+                        Using srcStream As Stream = New FileStream(ThePath, FileMode.Open, FileAccess.Read, FileShare.Read)
                             ' TIFF decodes with BitmapCacheOption.Default, where the other WIC
                             ' decoders here use None.
                             Dim decoder = New TiffBitmapDecoder(srcStream, BitmapCreateOptions.None, BitmapCacheOption.Default)
@@ -516,7 +516,7 @@ Partial Public Class RVMain
                         Dim WIC_IsFullDepth As Boolean
                         Dim Firstbmp As BitmapSource
                         Dim UseBmp As BitmapSource
-                        Using srcStream As Stream = New FileStream(Nfilename, FileMode.Open, FileAccess.Read, FileShare.Read)
+                        Using srcStream As Stream = New FileStream(ThePath, FileMode.Open, FileAccess.Read, FileShare.Read)
                             Dim decoder = New BmpBitmapDecoder(srcStream, BitmapCreateOptions.None, BitmapCacheOption.None)
                             Firstbmp = decoder.Frames(0)
                             Dim WICBitDepth As Integer = 0
@@ -648,7 +648,7 @@ Partial Public Class RVMain
                         Dim WIC_IsFullDepth As Boolean
                         Dim Firstbmp As BitmapSource
                         Dim UseBmp As BitmapSource
-                        Using srcStream As Stream = New FileStream(Nfilename, FileMode.Open, FileAccess.Read, FileShare.Read)
+                        Using srcStream As Stream = New FileStream(ThePath, FileMode.Open, FileAccess.Read, FileShare.Read)
                             Dim decoder = New PngBitmapDecoder(srcStream, BitmapCreateOptions.None, BitmapCacheOption.None)
                             Firstbmp = decoder.Frames(0)
                             Dim WICBitDepth As Integer = 0

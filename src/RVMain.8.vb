@@ -35,8 +35,8 @@ Partial Public Class RVMain
             ' settings.
             If Debugger.IsAttached Then niniFilename = iniFilename & "-Debug.ini"
 
-            ' Only when no settings file sits beside the executable is the per-user folder under
-            ' LocalApplicationData built, created and opened as ini.
+            ' A settings file beside the executable is opened as ini. Only when there is none is
+            ' the per-user folder under LocalApplicationData built, created and used instead.
             If Not System.IO.File.Exists(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(Application.ExecutablePath), niniFilename)) Then
 
                 Dim lebi As String = System.IO.Path.Combine(cp, iniFilename)
@@ -49,9 +49,10 @@ Partial Public Class RVMain
                     CurrIni = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(Application.ExecutablePath), niniFilename)
                 End If
 
-                ini = New IniReader(CurrIni)
-
+            Else
+                CurrIni = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(Application.ExecutablePath), niniFilename)
             End If
+            ini = New IniReader(CurrIni)
 
         Catch ex As Exception
 

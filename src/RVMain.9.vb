@@ -398,7 +398,7 @@ NoRes:
                                             End If
                                         Catch ex As Exception
                                         End Try
-                                        If Not ExifToolreplaceProcess.HasExited Then
+                                        If ExifToolreplaceProcess.HasExited Then
                                             ExifToolreplaceProcess.Dispose()
                                         End If
                                     Catch ex2 As Exception
@@ -465,7 +465,7 @@ NoRes:
                                                 End If
                                             Catch ex As Exception
                                             End Try
-                                            If Not ExifTooladdProcess.HasExited Then
+                                            If ExifTooladdProcess.HasExited Then
                                                 ExifTooladdProcess.Dispose()
                                             End If
                                         Catch ex As Exception

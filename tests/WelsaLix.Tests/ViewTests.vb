@@ -192,6 +192,29 @@ Public Class ViewTests
         Assert.True(Saved.ReadBoolean("Settings", "FullScr", False))
         Assert.Equal(Color.White.ToArgb(), Saved.ReadInteger("Settings", "BColor", &HFF000000))
         Assert.Equal(Folder, Saved.ReadString("Settings", "OpenPath"))
+
+        ' A settings file beside the program is the one that the program, started on an image,
+        ' reads: its white background fills the window, whose corner is read off the display.
+        Dim Program As String = GetType(RVMain).Assembly.Location
+        Dim Beside As String = Path.ChangeExtension(Program, ".ini")
+        File.WriteAllText(Beside, "[Settings]" & vbLf & "BColor=-1" & vbLf)
+        Dim Corner As New Bitmap(20, 20)
+        Dim AllWhite As Func(Of Boolean) = Function() Enumerable.Range(0, 400).All(Function(i) Corner.GetPixel(i Mod 20, i \ 20).ToArgb() = Color.White.ToArgb())
+        Try
+            Using Run As Diagnostics.Process = Diagnostics.Process.Start("mono", """" & Program & """ """ & Path.Combine(Folder, "a.png") & """")
+                Dim Watch As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
+                Do
+                    Threading.Thread.Sleep(250)
+                    Using g As Graphics = Graphics.FromImage(Corner)
+                        g.CopyFromScreen(Screen.PrimaryScreen.Bounds.Right - 40, Screen.PrimaryScreen.Bounds.Bottom - 40, 0, 0, Corner.Size)
+                    End Using
+                Loop Until AllWhite() OrElse Watch.ElapsedMilliseconds > 20000
+                Run.Kill()
+            End Using
+        Finally
+            File.Delete(Beside)
+        End Try
+        Assert.True(AllWhite())
     End Sub
 
 End Class
