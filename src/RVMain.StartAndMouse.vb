@@ -11,46 +11,46 @@ Partial Public Class RVMain
 
         Try
 
-            Dim iniFilename As String = ""
+            Dim AppName As String = ""
             ' We will create the directory where the ini file is.
-            Dim cp As String = "Galvania"
+            Dim CompanyFolder As String = "Galvania"
 
             If Application.ProductName.Trim = "" Then
                 Dim fiEXE As New System.IO.FileInfo(Application.ExecutablePath)
                 ' Without a product name, the executable name minus its extension is used. For
                 ' example, "WelsaLix.exe" gives "WelsaLix".
-                iniFilename = System.IO.Path.Combine(fiEXE.Name.Substring(0, fiEXE.Name.Length - fiEXE.Extension.Length).Trim)
+                AppName = System.IO.Path.Combine(fiEXE.Name.Substring(0, fiEXE.Name.Length - fiEXE.Extension.Length).Trim)
             Else
-                iniFilename = Application.ProductName.Trim
+                AppName = Application.ProductName.Trim
             End If
 
             ' The name becomes both a folder and a file name, so invalid path characters are
             ' stripped first.
-            For Each Car As Char In System.IO.Path.GetInvalidPathChars()
-                iniFilename = iniFilename.Replace(Car, "")
+            For Each InvalidChar As Char In System.IO.Path.GetInvalidPathChars()
+                AppName = AppName.Replace(InvalidChar, "")
             Next
 
-            Dim niniFilename As String = iniFilename & ".ini"
+            Dim IniFileName As String = AppName & ".ini"
             ' Under a debugger a separate -Debug.ini name is used, so debug runs keep their own
             ' settings.
-            If Debugger.IsAttached Then niniFilename = iniFilename & "-Debug.ini"
+            If Debugger.IsAttached Then IniFileName = AppName & "-Debug.ini"
 
             ' A settings file beside the executable is opened as ini. Only when there is none is
             ' the per-user folder under LocalApplicationData built, created and used instead.
-            If Not System.IO.File.Exists(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(Application.ExecutablePath), niniFilename)) Then
+            If Not System.IO.File.Exists(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(Application.ExecutablePath), IniFileName)) Then
 
-                Dim lebi As String = System.IO.Path.Combine(cp, iniFilename)
-                Dim iniPath As String = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), lebi)
+                Dim AppFolder As String = System.IO.Path.Combine(CompanyFolder, AppName)
+                Dim iniPath As String = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), AppFolder)
                 If iniPath <> "" Then
                     Dim iniDir As System.IO.DirectoryInfo = New System.IO.DirectoryInfo(iniPath)
                     If iniDir.Exists = False Then System.IO.Directory.CreateDirectory(iniPath)
-                    CurrIni = System.IO.Path.Combine(iniPath, niniFilename)
+                    CurrIni = System.IO.Path.Combine(iniPath, IniFileName)
                 Else
-                    CurrIni = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(Application.ExecutablePath), niniFilename)
+                    CurrIni = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(Application.ExecutablePath), IniFileName)
                 End If
 
             Else
-                CurrIni = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(Application.ExecutablePath), niniFilename)
+                CurrIni = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(Application.ExecutablePath), IniFileName)
             End If
             ini = New IniReader(CurrIni)
 
@@ -223,21 +223,18 @@ Partial Public Class RVMain
 
         If System.Diagnostics.Debugger.IsAttached Then Dim total As Int32 = My.Computer.Clock.TickCount - StartTime
 
-        Dim cfam As System.Drawing.FontFamily
-        cfam = New FontFamily("Tahoma")
-        Dim newf As Font
-        newf = New Font(cfam, 9 * CurrScaleFactor, FontStyle.Regular, GraphicsUnit.Point)
+        Dim MenuFont As New Font("Tahoma", 9 * CurrScaleFactor, FontStyle.Regular, GraphicsUnit.Point)
 
-        ContextMenuStrip1.Font = newf
-        Me.Font = newf
+        ContextMenuStrip1.Font = MenuFont
+        Me.Font = MenuFont
 
         ' Total memory in MiB (1048576 = 1024 * 1024). 16 GiB gives 16384, so 60 images are
         ' cached, and 8 GiB gives 8192, so 50.
-        Dim m = CType(My.Computer.Info.TotalPhysicalMemory / 1048576, Integer)
+        Dim MemoryMB = CType(My.Computer.Info.TotalPhysicalMemory / 1048576, Integer)
         ' create cached images
-        If m > 16000 Then
+        If MemoryMB > 16000 Then
             CacheImgs = 60
-        ElseIf m > 8000 Then
+        ElseIf MemoryMB > 8000 Then
             CacheImgs = 50
         Else
             CacheImgs = 40
@@ -300,26 +297,26 @@ Partial Public Class RVMain
             Timer1.Enabled = False
         End If
         If BusyLoading Then Exit Sub
-        Dim fir_loop As Boolean
-        Dim current_index_stuff As Integer = 0
+        Dim FoundCurrent As Boolean
+        Dim FileCount As Integer = 0
         ContextMenuStrip1.Hide()
         Try
-            current_index_stuff = ArrDirectoryFNames.Count
+            FileCount = ArrDirectoryFNames.Count
         Catch exa As Exception
 
         End Try
 
         ' Stepping needs at least two entries. A failed Count read leaves 0 and also exits here.
-        If current_index_stuff <= 1 Then Exit Sub
-        fir_loop = False
+        If FileCount <= 1 Then Exit Sub
+        FoundCurrent = False
         ' Wheel forward (positive Delta) steps back through the list and wheel backward steps
         ' forward. BusyLoading is set before Go so further wheel events are dropped meanwhile.
         If e.Delta > 0 Then
             'if busy can't go but if we didn't load .ToArray yet then no
-            If Not BusyLoading And current_index_stuff >= 2 Then
-                For c As Integer = current_index_stuff - 1 To 0 Step -1
+            If Not BusyLoading And FileCount >= 2 Then
+                For c As Integer = FileCount - 1 To 0 Step -1
 
-                    If fir_loop Then
+                    If FoundCurrent Then
                         Nfilename = ArrDirectoryFNames(c)
                         BusyLoading = True
                         Go()
@@ -328,44 +325,44 @@ Partial Public Class RVMain
 
                     ' Entries are compared to Nfilename as exact, case-sensitive strings, so
                     ' Nfilename must be spelled exactly as the list stores it or the wheel does
-                    ' nothing. Matching sets fir_loop, and the next pass loads the entry one step
+                    ' nothing. Matching sets FoundCurrent, and the next pass loads the entry one step
                     ' back.
-                    If Nfilename = ArrDirectoryFNames(c) And c <= current_index_stuff - 1 Then
+                    If Nfilename = ArrDirectoryFNames(c) And c <= FileCount - 1 Then
                         ' With LoopMode on the first entry, this wraps to the last one. For
                         ' example, [a,b,c] at a goes to c. With LoopMode off, the loop just runs
                         ' out at index 0 and nothing is loaded.
                         If LoopMode And Nfilename = ArrDirectoryFNames(0) Then
-                            Nfilename = ArrDirectoryFNames(current_index_stuff - 1)
+                            Nfilename = ArrDirectoryFNames(FileCount - 1)
                             BusyLoading = True
                             Go()
-                            fir_loop = True
+                            FoundCurrent = True
                             Exit For
                         Else
-                            fir_loop = True
+                            FoundCurrent = True
                         End If
                     End If
                 Next
             End If
         Else
-            If Not BusyLoading And current_index_stuff >= 2 Then
-                For c As Integer = 0 To current_index_stuff - 1
-                    If fir_loop Then
+            If Not BusyLoading And FileCount >= 2 Then
+                For c As Integer = 0 To FileCount - 1
+                    If FoundCurrent Then
                         Nfilename = ArrDirectoryFNames(c)
                         BusyLoading = True
                         Go()
                         Exit For
                     End If
-                    If Nfilename = ArrDirectoryFNames(c) And c <= current_index_stuff - 1 Then
+                    If Nfilename = ArrDirectoryFNames(c) And c <= FileCount - 1 Then
                         ' Mirror of the backward case. At the last entry with LoopMode on, this
                         ' wraps to index 0, so [a,b,c] at c goes to a.
-                        If LoopMode And Nfilename = ArrDirectoryFNames(current_index_stuff - 1) Then
+                        If LoopMode And Nfilename = ArrDirectoryFNames(FileCount - 1) Then
                             Nfilename = ArrDirectoryFNames(0)
                             BusyLoading = True
                             Go()
-                            fir_loop = True
+                            FoundCurrent = True
                             Exit For
                         Else
-                            fir_loop = True
+                            FoundCurrent = True
                         End If
                     End If
                 Next
@@ -383,62 +380,62 @@ Partial Public Class RVMain
             Timer1.Enabled = False
         End If
         If BusyLoading Then Exit Sub
-        Dim fir_loop As Boolean
-        Dim current_index_stuff As Integer = 0
+        Dim FoundCurrent As Boolean
+        Dim FileCount As Integer = 0
         ContextMenuStrip1.Hide()
 
         Try
-            current_index_stuff = ArrDirectoryFNames.Count
+            FileCount = ArrDirectoryFNames.Count
         Catch exa As Exception
 
         End Try
 
-        If current_index_stuff <= 1 Then Exit Sub
-        fir_loop = False
+        If FileCount <= 1 Then Exit Sub
+        FoundCurrent = False
 
         If e.Delta > 0 Then
             'if busy can't go but if we didn't load .ToArray yet then no
-            If Not BusyLoading And current_index_stuff >= 2 Then
-                For c As Integer = current_index_stuff - 1 To 0 Step -1
+            If Not BusyLoading And FileCount >= 2 Then
+                For c As Integer = FileCount - 1 To 0 Step -1
 
-                    If fir_loop Then
+                    If FoundCurrent Then
                         Nfilename = ArrDirectoryFNames(c)
                         BusyLoading = True
                         Go()
                         Exit For
                     End If
 
-                    If Nfilename = ArrDirectoryFNames(c) And c <= current_index_stuff - 1 Then
+                    If Nfilename = ArrDirectoryFNames(c) And c <= FileCount - 1 Then
                         If LoopMode And Nfilename = ArrDirectoryFNames(0) Then
-                            Nfilename = ArrDirectoryFNames(current_index_stuff - 1)
+                            Nfilename = ArrDirectoryFNames(FileCount - 1)
                             BusyLoading = True
                             Go()
-                            fir_loop = True
+                            FoundCurrent = True
                             Exit For
                         Else
-                            fir_loop = True
+                            FoundCurrent = True
                         End If
                     End If
                 Next
             End If
         Else
-            If Not BusyLoading And current_index_stuff >= 2 Then
-                For c As Integer = 0 To current_index_stuff - 1
-                    If fir_loop Then
+            If Not BusyLoading And FileCount >= 2 Then
+                For c As Integer = 0 To FileCount - 1
+                    If FoundCurrent Then
                         Nfilename = ArrDirectoryFNames(c)
                         BusyLoading = True
                         Go()
                         Exit For
                     End If
-                    If Nfilename = ArrDirectoryFNames(c) And c <= current_index_stuff - 1 Then
-                        If LoopMode And Nfilename = ArrDirectoryFNames(current_index_stuff - 1) Then
+                    If Nfilename = ArrDirectoryFNames(c) And c <= FileCount - 1 Then
+                        If LoopMode And Nfilename = ArrDirectoryFNames(FileCount - 1) Then
                             Nfilename = ArrDirectoryFNames(0)
                             BusyLoading = True
                             Go()
-                            fir_loop = True
+                            FoundCurrent = True
                             Exit For
                         Else
-                            fir_loop = True
+                            FoundCurrent = True
                         End If
                     End If
                 Next
