@@ -40,7 +40,7 @@ Partial Public Class RVMain
         End Select
     End Sub
 
-    Private Sub ToolStripMenuItem1_Click(sender As Object, e As EventArgs) Handles ToolStripMenuItem1.Click
+    Private Sub SlideshowToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SlideshowToolStripMenuItem.Click
         Timer1.Enabled = True
     End Sub
 
@@ -67,8 +67,8 @@ Partial Public Class RVMain
     End Sub
 
     Private Sub ShowFilenameToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ShowFilenameToolStripMenuItem.Click
-        showscreenifo = Not showscreenifo
-        ShowFilenameToolStripMenuItem.Checked = showscreenifo
+        ShowScreenInfo = Not ShowScreenInfo
+        ShowFilenameToolStripMenuItem.Checked = ShowScreenInfo
         Me.Invalidate()
     End Sub
 

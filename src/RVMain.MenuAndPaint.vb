@@ -153,7 +153,7 @@ Partial Public Class RVMain
                             Catch ex3 As Exception
                                 Me.Cursor = Cursors.Default
                             End Try
-                        Catch MathDiv0 As Exception
+                        Catch ex4 As Exception
                             Me.Cursor = Cursors.Default
                         End Try
                     End If
@@ -182,8 +182,8 @@ Partial Public Class RVMain
 
 
     Sub DeleteFile(FileNam As String)
-        Dim DidTHEREsomeERROR As Boolean = False
-        Dim DidTHEREsomeERROR2 As Boolean
+        Dim DeleteFailed As Boolean = False
+        Dim CacheUpdateFailed As Boolean
 
         Dim msgboxanswer As DialogResult
 
@@ -209,7 +209,7 @@ Partial Public Class RVMain
 
             File.Delete(FileNam)
         Catch ex As Exception
-            DidTHEREsomeERROR = True
+            DeleteFailed = True
         End Try
         ' Existence is checked again after a short pause rather than trusting that File.Delete
         ' raised no exception. A file that is still present is reported as not deleted.
@@ -217,12 +217,12 @@ Partial Public Class RVMain
 
         If File.Exists(FileNam) Then
             MsgBox("Could not delete" & Chr(13) & FileNam, MsgBoxStyle.Exclamation)
-            DidTHEREsomeERROR = True
+            DeleteFailed = True
         End If
 
         ' Any failure while confirming or deleting rebuilds the folder list with Rescan instead of
         ' patching the cached lists.
-        If DidTHEREsomeERROR Then
+        If DeleteFailed Then
             Me.Invalidate()
             Me.Refresh()
             Rescan(CurrentPath)
@@ -243,7 +243,7 @@ Partial Public Class RVMain
                             End If
                         Next
 
-                        DidTHEREsomeERROR2 = False
+                        CacheUpdateFailed = False
                         Try
                             If ArrLoadedFNames.Count >= 2 Then
                                 For y As Integer = 0 To ArrLoadedFNames.Count - 1
@@ -258,12 +258,12 @@ Partial Public Class RVMain
                                 Next
                             End If
                         Catch ex As Exception
-                            DidTHEREsomeERROR2 = True
+                            CacheUpdateFailed = True
                         End Try
 
                         ' If the loaded-image cache could not be updated, the lists may no longer
                         ' match, so the folder is rescanned.
-                        If DidTHEREsomeERROR2 Then
+                        If CacheUpdateFailed Then
                             Me.Invalidate()
                             Me.Refresh()
                             Rescan(CurrentPath)
@@ -344,8 +344,8 @@ Partial Public Class RVMain
             ShowSplash = False
             Try
                 Dim sb As New SolidBrush(InvertMeAColour(BackColor))
-                Dim forma As String = "Version {0}.{1:00}"
-                Dim tmsg As String = "WelsaLix " + String.Format(forma, My.Application.Info.Version.Major, My.Application.Info.Version.Minor) + "  Loading..."
+                Dim VersionFormat As String = "Version {0}.{1:00}"
+                Dim tmsg As String = "WelsaLix " + String.Format(VersionFormat, My.Application.Info.Version.Major, My.Application.Info.Version.Minor) + "  Loading..."
 
                 Dim txtFont As New Font("Arial", 12, FontStyle.Bold, GraphicsUnit.Point)
 
@@ -408,24 +408,24 @@ Partial Public Class RVMain
             e.Graphics.DrawImage(CurrentImage, CInt((Me.Width / 2)) - CInt((CurrentImage.Width / 2)), CInt((Me.Height / 2)) - CInt((CurrentImage.Height / 2)), CurrentImage.Width, CurrentImage.Height)
         End If
 
-        If showscreenifo = True Then
+        If ShowScreenInfo = True Then
             If Nfilename <> "" Then
                 Dim tmsg As String = ""
 
                 'SHOW IMAGE NUMBER   
                 Try
                     ' If Nfilename is not in the folder list, the counter reads "(0/N)".
-                    Dim tmpint As Integer = 0
-                    Dim MaxInt As Integer = 0
-                    MaxInt = ArrDirectoryFNames.Count
+                    Dim ImageNumber As Integer = 0
+                    Dim ImageCount As Integer = 0
+                    ImageCount = ArrDirectoryFNames.Count
                     For x = 0 To ArrDirectoryFNames.Count - 1
                         If ArrDirectoryFNames(x).ToString = Nfilename Then
-                            tmpint = x + 1
+                            ImageNumber = x + 1
                             Exit For
                         End If
                     Next
 
-                    tmsg = Path.GetFileName(Nfilename).ToString & "  (" & tmpint.ToString & "/" & MaxInt.ToString & ")"
+                    tmsg = Path.GetFileName(Nfilename).ToString & "  (" & ImageNumber.ToString & "/" & ImageCount.ToString & ")"
                 Catch ex As Exception
                 End Try
 
@@ -500,10 +500,7 @@ Partial Public Class RVMain
             helpmsg = helpmsg & "F12 = Toggle fileinfo/metadata window."
 
             Dim infomsg As New RVInfoBox(helpmsg, "OK")
-            Dim results As DialogResult = infomsg.ShowDialog()
-            If results = Windows.Forms.DialogResult.OK Then
-            Else
-            End If
+            infomsg.ShowDialog()
             helpmsg = Nothing
         Catch ex As Exception
             'ERROR showing Info

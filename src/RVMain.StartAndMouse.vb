@@ -126,8 +126,8 @@ Partial Public Class RVMain
             LoopMode = ini.ReadBoolean("Settings", "Loop", True)
             LoopToolStripMenuItem.Checked = LoopMode
 
-            showscreenifo = ini.ReadBoolean("Settings", "ShowFileinfo", True)
-            ShowFilenameToolStripMenuItem.Checked = showscreenifo
+            ShowScreenInfo = ini.ReadBoolean("Settings", "ShowFileinfo", True)
+            ShowFilenameToolStripMenuItem.Checked = ShowScreenInfo
 
             ZoomAllRequest = ini.ReadBoolean("Settings", "Zoom", False)
             ZoomToolStripMenuItem.Checked = ZoomAllRequest
@@ -254,7 +254,7 @@ Partial Public Class RVMain
         If ini.ReadBoolean("Settings", "PNGAlphaW", True) <> AlphaTransparent Then ini.Write("Settings", "PNGAlphaW", AlphaTransparent)
         If ini.ReadBoolean("Settings", "FullScr") <> FullScrMode Then ini.Write("Settings", "FullScr", FullScrMode)
         If ini.ReadBoolean("Settings", "Loop", True) <> LoopMode Then ini.Write("Settings", "Loop", LoopMode)
-        If ini.ReadBoolean("Settings", "ShowFileinfo", True) <> showscreenifo Then ini.Write("Settings", "ShowFileinfo", showscreenifo)
+        If ini.ReadBoolean("Settings", "ShowFileinfo", True) <> ShowScreenInfo Then ini.Write("Settings", "ShowFileinfo", ShowScreenInfo)
         If ini.ReadBoolean("Settings", "Zoom") <> ZoomAllRequest Then ini.Write("Settings", "Zoom", ZoomAllRequest)
         If ini.ReadString("Settings", "Ssize") <> SaveSize Then ini.Write("Settings", "Ssize", SaveSize)
         If ini.ReadInteger("Settings", "Scolor") <> ScreentxtColor Then ini.Write("Settings", "Scolor", ScreentxtColor)

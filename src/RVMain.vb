@@ -67,7 +67,7 @@ Partial Public Class RVMain
     Private FullScrMode As Boolean = False
 
     Private ScreentxtColor As Integer = 1
-    Private showscreenifo As Boolean = False
+    Private ShowScreenInfo As Boolean = False
 
     Public SaveSize As String = "Size1024X1024Pixels"
     Private CurrentPath As String = ""
@@ -139,7 +139,7 @@ Partial Public Class RVMain
         Me.ShowFilenameToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.ToolStripSeparator2 = New System.Windows.Forms.ToolStripSeparator()
         Me.InfoToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
-        Me.ToolStripMenuItem1 = New System.Windows.Forms.ToolStripMenuItem()
+        Me.SlideshowToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.ToolStripSeparator3 = New System.Windows.Forms.ToolStripSeparator()
         Me.QuitToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.BackgroundWorker1 = New System.ComponentModel.BackgroundWorker()
@@ -152,7 +152,7 @@ Partial Public Class RVMain
         'ContextMenuStrip1
         '
         Me.ContextMenuStrip1.Font = New System.Drawing.Font("Segoe UI", 10.0!)
-        Me.ContextMenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.MetadataToolStripMenuItem, Me.MetadataRemToolStripMenuItem, Me.MetadataRemToolStripMenuItemALL, Me.ToolStripSeparator4, Me.CopyToolStripMenuItem, Me.CopyPathToolStripMenuItem, Me.ToolStripSeparator6, Me.SaveImageToolStripMenuItem, Me.DeleteImgToolStripMenuItem, Me.ToolStripSeparator1, Me.BackColorToolStripMenuItem, Me.ToolStripSeparator5, Me.AlphaTransparentToolStripMenuItem, Me.FullScrToolStripMenuItem, Me.LoopToolStripMenuItem, Me.ZoomToolStripMenuItem, Me.ShowFilenameToolStripMenuItem, Me.ToolStripSeparator2, Me.InfoToolStripMenuItem, Me.ToolStripMenuItem1, Me.ToolStripSeparator3, Me.QuitToolStripMenuItem})
+        Me.ContextMenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.MetadataToolStripMenuItem, Me.MetadataRemToolStripMenuItem, Me.MetadataRemToolStripMenuItemALL, Me.ToolStripSeparator4, Me.CopyToolStripMenuItem, Me.CopyPathToolStripMenuItem, Me.ToolStripSeparator6, Me.SaveImageToolStripMenuItem, Me.DeleteImgToolStripMenuItem, Me.ToolStripSeparator1, Me.BackColorToolStripMenuItem, Me.ToolStripSeparator5, Me.AlphaTransparentToolStripMenuItem, Me.FullScrToolStripMenuItem, Me.LoopToolStripMenuItem, Me.ZoomToolStripMenuItem, Me.ShowFilenameToolStripMenuItem, Me.ToolStripSeparator2, Me.InfoToolStripMenuItem, Me.SlideshowToolStripMenuItem, Me.ToolStripSeparator3, Me.QuitToolStripMenuItem})
         Me.ContextMenuStrip1.Name = "ContextMenuStrip1"
         Me.ContextMenuStrip1.Size = New System.Drawing.Size(257, 424)
         '
@@ -293,13 +293,13 @@ Partial Public Class RVMain
         Me.InfoToolStripMenuItem.Size = New System.Drawing.Size(256, 24)
         Me.InfoToolStripMenuItem.Text = "Info"
         '
-        'ToolStripMenuItem1
+        'SlideshowToolStripMenuItem
         '
-        Me.ToolStripMenuItem1.Image = My.Resources.Resources.Picture_16x16
-        Me.ToolStripMenuItem1.Name = "ToolStripMenuItem1"
-        Me.ToolStripMenuItem1.Size = New System.Drawing.Size(256, 24)
-        Me.ToolStripMenuItem1.Text = "Slideshow"
-        Me.ToolStripMenuItem1.ToolTipText = "Start Slideshow interval = ca. 7 sec. Press/Click anything to stop."
+        Me.SlideshowToolStripMenuItem.Image = My.Resources.Resources.Picture_16x16
+        Me.SlideshowToolStripMenuItem.Name = "SlideshowToolStripMenuItem"
+        Me.SlideshowToolStripMenuItem.Size = New System.Drawing.Size(256, 24)
+        Me.SlideshowToolStripMenuItem.Text = "Slideshow"
+        Me.SlideshowToolStripMenuItem.ToolTipText = "Start Slideshow interval = ca. 7 sec. Press/Click anything to stop."
         '
         'ToolStripSeparator3
         '
@@ -390,9 +390,6 @@ Partial Public Class RVMain
     ''' tooltip.
     ''' </summary>
     Friend WithEvents Timer1 As System.Windows.Forms.Timer
-    ''' <summary>
-    ''' This generic name is the "Slideshow" menu item.
-    ''' </summary>
-    Friend WithEvents ToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents SlideshowToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
 
 End Class

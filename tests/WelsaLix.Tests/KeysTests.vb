@@ -31,7 +31,7 @@ Public Class KeysTests
         Using View As New Viewer(ThreeImages(), "b.png")
             Dim Timer1 As Timer = CType(View("Timer1"), Timer)
             View("LoopMode") = True
-            View.Click("ToolStripMenuItem1")
+            View.Click("SlideshowToolStripMenuItem")
             Assert.True(Timer1.Enabled)
             View.Call("Timer1_Tick", Timer1, EventArgs.Empty)
             Assert.Equal("c.png", View.Shown)
@@ -46,7 +46,7 @@ Public Class KeysTests
 
             View("LoopMode") = False
             View.Form.Nfilename = Path.Combine(View.Folder, "c.png")
-            View.Click("ToolStripMenuItem1")
+            View.Click("SlideshowToolStripMenuItem")
             View.Call("Timer1_Tick", Timer1, EventArgs.Empty)
             Assert.Equal("c.png", View.Shown)
             Assert.False(Timer1.Enabled)

@@ -27,7 +27,7 @@ Public Class ViewTests
         Make(Folder, "full.jpg", 400, 300, Color.Red)
         Using View As New Viewer(Folder, "full.jpg")
             View.Form.Size = New Size(400, 300)
-            View("showscreenifo") = True
+            View("ShowScreenInfo") = True
             View.Form.Rescan(Folder)
             Using Shot As Bitmap = View.OnScreen()
                 Assert.True(Shot.GetPixel(200, 150).R > 240 AndAlso Shot.GetPixel(200, 150).G < 15)
@@ -174,7 +174,7 @@ Public Class ViewTests
             IniPath = View.IniPath
             ' RVMain_Load's defaults: Loop and Show Filename on, Full Screen off.
             View("LoopMode") = True
-            View("showscreenifo") = True
+            View("ShowScreenInfo") = True
             View.Click("LoopToolStripMenuItem")
             View.Click("ShowFilenameToolStripMenuItem")
             View.Click("FullScrToolStripMenuItem")
