@@ -14,7 +14,7 @@ Partial Public Class RVMain
         Dim KeywordList As String = String.Empty
         Dim foundTitle As Boolean = False
         Dim foundExif As Boolean = False
-        Dim foundIEC As Boolean = False
+        Dim foundIPTC As Boolean = False
         Dim foundXMP As Boolean = False
         Try
             Try
@@ -55,9 +55,9 @@ Partial Public Class RVMain
                             foundExif = False
                         End If
                         If line.StartsWith("---- IPTC ----") Then
-                            foundIEC = True
+                            foundIPTC = True
                         ElseIf line.StartsWith("-") Then
-                            foundIEC = False
+                            foundIPTC = False
                         End If
                         If line.StartsWith("---- XMP ----") Then
                             foundXMP = True

@@ -21,7 +21,7 @@ Partial Public Class RVMain
         Dim ext As String
         Dim Extformated As String
 
-        Dim Filelengdc As Long
+        Dim FileLength As Long
         ' Quote characters are removed so the path goes to the command line, and into the injected
         ' File Name and Directory lines, without them.
         If FileName.Contains(ControlChars.Quote) = True Then
@@ -34,9 +34,9 @@ Partial Public Class RVMain
         Try
             Dim fi As New IO.FileInfo(FileName)
             With fi
-                Filelengdc = .Length
+                FileLength = .Length
             End With
-            If Filelengdc > 1073741824L Then
+            If FileLength > 1073741824L Then
                 InfoExif = ""
                 Exit Function
             End If
@@ -133,11 +133,11 @@ Partial Public Class RVMain
                             If LineBufIN.EndsWith(Extformated) = True Then
                                 LineBufIN = "File Type                       : " + ext
                             Else
-                                Dim tesx As String = Trim(LineBufIN.Replace("File Type                       : ", ""))
-                                If tesx <> Extformated Then
-                                    LineBufIN = "File Type                       : " + FileFormatInfo(tesx, False)
+                                Dim ToolType As String = Trim(LineBufIN.Replace("File Type                       : ", ""))
+                                If ToolType <> Extformated Then
+                                    LineBufIN = "File Type                       : " + FileFormatInfo(ToolType, False)
                                 End If
-                                tesx = ""
+                                ToolType = ""
                             End If
                         End If
                         ext = ""

@@ -226,110 +226,110 @@ Partial Public Class RVMain
     ''' </summary>
     Public Function GetFileInfo(Filename As String) As String
         ' Version Info
-        Dim ZeFileVersionInfo As FileVersionInfo
-        Dim Ret As String
-        Dim ret2 As String
-        Dim Ret3 As String
-        Dim FullPath As String
+        Dim VersionInfo As FileVersionInfo
+        Dim AttributeLetters As String
+        Dim FileType As String
+        Dim MoreInfo As String
         Dim FinalExtension As String
         ' A name without an extension gives "", so no type lines are written later.
         FinalExtension = System.IO.Path.GetExtension(Filename).ToLower
         Dim CheckExtension As String = FinalExtension
-        ret2 = ""
-        Ret3 = ""
-        Ret = ""
-        ' If the attributes cannot be read, Ret stays "" and the Attributes line is printed empty.
+        FileType = ""
+        MoreInfo = ""
+        AttributeLetters = ""
+        ' If the attributes cannot be read, AttributeLetters stays "" and the Attributes line is
+        ' printed empty.
         ' Letters are appended in the fixed order r, a, h, s, c, n.
         Try
             ' Attributes of FI
             Dim attr As FileAttributes = File.GetAttributes(Filename)
             ' Read-only
             If (attr And FileAttributes.ReadOnly) = FileAttributes.ReadOnly Then
-                Ret += "r"
+                AttributeLetters += "r"
             End If
             If (attr And FileAttributes.Archive) = FileAttributes.Archive Then
-                Ret += "a"
+                AttributeLetters += "a"
             End If
             If (attr And FileAttributes.Hidden) = FileAttributes.Hidden Then
-                Ret += "h"
+                AttributeLetters += "h"
             End If
             If (attr And FileAttributes.System) = FileAttributes.System Then
-                Ret += "s"
+                AttributeLetters += "s"
             End If
             If (attr And FileAttributes.Compressed) = FileAttributes.Compressed Then
-                Ret += "c"
+                AttributeLetters += "c"
             End If
             If (attr And FileAttributes.Normal) = FileAttributes.Normal Then
-                Ret += "n"
+                AttributeLetters += "n"
             End If
         Catch ex As Exception
         End Try
 
         ' FileInfo
         Dim FI As New FileInfo(Filename)
-        ' If the length cannot be read, for example because the file is missing, Ret1 stays "" and
-        ' FileSize is printed empty.
-        Dim Ret1 As String
-        Ret1 = ""
+        ' If the length cannot be read, for example because the file is missing, FileSize stays ""
+        ' and is printed empty.
+        Dim FileSize As String
+        FileSize = ""
         Try
             Dim Size As Long = FI.Length
             ' The thresholds are 1024^4, 1024^3 and 1024^2. "/" is floating-point division in VB,
             ' so 1536 bytes gives "1.50 KB". The decimal separator follows the current culture.
             If Size >= 1099511627776 Then
-                Ret1 = Format((Size / 1024 / 1024 / 1024 / 1024), "#0.00") + " TB"
+                FileSize = Format((Size / 1024 / 1024 / 1024 / 1024), "#0.00") + " TB"
             ElseIf Size >= 1073741824 Then
-                Ret1 = Format((Size / 1024 / 1024 / 1024), "#0.00") + " GB"
+                FileSize = Format((Size / 1024 / 1024 / 1024), "#0.00") + " GB"
             ElseIf Size >= 1048576 Then
-                Ret1 = Format((Size / 1024 / 1024), "#0.00") + " MB"
+                FileSize = Format((Size / 1024 / 1024), "#0.00") + " MB"
             ElseIf Size >= 1024 Then
-                Ret1 = Format((Size / 1024), "#0.00") + " KB"
+                FileSize = Format((Size / 1024), "#0.00") + " KB"
             ElseIf Size > 0 And Size < 1024 Then
-                Ret1 = CStr(Fix(Size)) + " Bytes"
+                FileSize = CStr(Fix(Size)) + " Bytes"
             Else
                 ' Reached only for a zero length.
-                Ret1 = "0 Bytes"
+                FileSize = "0 Bytes"
             End If
         Catch ex As Exception
         End Try
 
         Try
-            ret2 = FileFormatInfo(FinalExtension, WeGotERROR)
+            FileType = FileFormatInfo(FinalExtension, WeGotERROR)
         Catch ex As Exception
         End Try
         ' Falls back to the lower-case extension with its dot. This is only non-empty if
         ' FileFormatInfo threw.
-        If ret2.Length <= 0 Then ret2 = CheckExtension.ToLower
+        If FileType.Length <= 0 Then FileType = CheckExtension.ToLower
 
-        Dim HereYouGo As String = ""
+        Dim Summary As String = ""
         ' GetVersionInfo throws for a missing file, so the whole summary is then "". An exception
         ' later on returns the lines built up to that point.
         Try
-            ZeFileVersionInfo = FileVersionInfo.GetVersionInfo(Filename)
+            VersionInfo = FileVersionInfo.GetVersionInfo(Filename)
 
-            HereYouGo += "---- File ----" + vbCrLf
-            HereYouGo += "FileName                              : " + ZeFileVersionInfo.FileName + vbCrLf
-            HereYouGo += "Directory                             : " + System.IO.Path.GetDirectoryName(ZeFileVersionInfo.FileName) + vbCrLf
-            If Not ret2 = "" Then
-                HereYouGo += "FileType                              : " + ret2 + vbCrLf
+            Summary += "---- File ----" + vbCrLf
+            Summary += "FileName                              : " + VersionInfo.FileName + vbCrLf
+            Summary += "Directory                             : " + System.IO.Path.GetDirectoryName(VersionInfo.FileName) + vbCrLf
+            If Not FileType = "" Then
+                Summary += "FileType                              : " + FileType + vbCrLf
             End If
 
             If Not CheckExtension = "" Then
-                HereYouGo += "File Type Extension                   : " + CheckExtension.Replace(".", "").ToUpper + vbCrLf
+                Summary += "File Type Extension                   : " + CheckExtension.Replace(".", "").ToUpper + vbCrLf
             End If
 
-            If Not Ret3 = "" Then
-                HereYouGo += Ret3 + vbCrLf
+            If Not MoreInfo = "" Then
+                Summary += MoreInfo + vbCrLf
             End If
 
-            HereYouGo += "FileSize                              : " + Ret1 + vbCrLf
+            Summary += "FileSize                              : " + FileSize + vbCrLf
             ' Dates are converted with CStr, so their format follows the current culture.
-            HereYouGo += "CreationTime                          : " + CStr(System.IO.File.GetCreationTime(Filename)) + vbCrLf
-            HereYouGo += "LastAccessTime                        : " + CStr(System.IO.File.GetLastAccessTime(Filename)) + vbCrLf
-            HereYouGo += "LastWriteTim                          : " + CStr(System.IO.File.GetLastWriteTime(Filename)) + vbCrLf
-            HereYouGo += "Attributes                            : " + Ret + vbCrLf
+            Summary += "CreationTime                          : " + CStr(System.IO.File.GetCreationTime(Filename)) + vbCrLf
+            Summary += "LastAccessTime                        : " + CStr(System.IO.File.GetLastAccessTime(Filename)) + vbCrLf
+            Summary += "LastWriteTim                          : " + CStr(System.IO.File.GetLastWriteTime(Filename)) + vbCrLf
+            Summary += "Attributes                            : " + AttributeLetters + vbCrLf
         Catch ex As Exception
         End Try
-        Return HereYouGo
+        Return Summary
     End Function
 
     ' used with saving  
