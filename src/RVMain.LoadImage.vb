@@ -61,7 +61,7 @@ Partial Public Class RVMain
         TestExt = ""
         ' Reset on every call. Only a branch that actually decoded through WIC or GDI+ sets it.
         LoadedByDotNET = False
-        Dim LoadEr As Boolean = False
+        Dim LoadFailed As Boolean = False
         Try
             ' A path without an extension, or one GetExtension rejects, leaves TestExt empty and
             ' falls to Case Else.
@@ -154,49 +154,49 @@ Partial Public Class RVMain
                                 End If
 
 
-                                Dim myfile2 As Boolean = False
+                                Dim ProfileConverted As Boolean = False
                                 Dim ColorConvertedBmp As ColorConvertedBitmap
                                 Try
                                     If framex.ColorContexts IsNot Nothing Then
-                                        Dim myfile2Success As Boolean = False
-                                        Dim myfile2Error As Boolean = False
+                                        Dim ConvertSucceeded As Boolean = False
+                                        Dim ConvertFailed As Boolean = False
                                         Dim myRGBColorContext = New ColorContext(PixelFormats.Bgr32)
                                         Try
                                             ' The source profile comes from framex, but the
                                             ' conversion runs on UseBmp, which may already be the
                                             ' downscaled frame. A NotSupportedException is
                                             ' swallowed, which leaves UseBmp unconverted and
-                                            ' myfile2 False.
+                                            ' ProfileConverted False.
                                             ColorConvertedBmp = New ColorConvertedBitmap(UseBmp, framex.ColorContexts(0), myRGBColorContext, UseBmp.Format)
                                             ColorConvertedBmp.DestinationFormat = System.Windows.Media.PixelFormats.Pbgra32
                                             UseBmp = ColorConvertedBmp
                                             ColorConvertedBmp = Nothing
 
-                                            myfile2Success = True
-                                            myfile2 = True
+                                            ConvertSucceeded = True
+                                            ProfileConverted = True
                                         Catch ex As NotSupportedException
 
                                         Catch ex2 As System.IO.FileFormatException
-                                            myfile2Error = True
+                                            ConvertFailed = True
 
                                         End Try
                                     End If
 
 
                                 Catch ex As Exception
-                                    myfile2 = False
+                                    ProfileConverted = False
                                 End Try
 
                                 ' The WIC result is passed to GDI+ by encoding it as an in-memory
                                 ' BMP. A GDI+ Bitmap needs its stream open for as long as the
                                 ' bitmap lives, so this stream is disposed only in the Finally,
                                 ' after Fbmp.
-                                Dim temptstream As New MemoryStream
+                                Dim BmpStream As New MemoryStream
                                 Try
                                     Dim encoder = New BmpBitmapEncoder()
                                     encoder.Frames.Add(BitmapFrame.Create(UseBmp))
 
-                                    encoder.Save(temptstream)
+                                    encoder.Save(BmpStream)
                                     Try
                                         encoder = Nothing
                                         UseBmp = Nothing
@@ -205,13 +205,13 @@ Partial Public Class RVMain
                                     End Try
 
                                     Dim Fbmp As Bitmap
-                                    If myfile2 Then
+                                    If ProfileConverted Then
                                         ' When WIC has already converted from the embedded colour
                                         ' profile, GDI+ is told not to apply colour management
                                         ' again. Otherwise useIcm is True and GDI+ applies it.
-                                        Fbmp = New Bitmap(temptstream, False)
+                                        Fbmp = New Bitmap(BmpStream, False)
                                     Else
-                                        Fbmp = New Bitmap(temptstream, True)
+                                        Fbmp = New Bitmap(BmpStream, True)
                                     End If
                                     Try
                                         Dim orientation As Integer = 1
@@ -222,20 +222,20 @@ Partial Public Class RVMain
                                             ' JPEG's APP1 block. Orientation is read from framex,
                                             ' the full-size frame, but applied to Fbmp, which may
                                             ' have been downscaled.
-                                            Dim orientation0 As Object = imgMetadata.GetQuery("/app1/ifd/exif:{uint=274}")
+                                            Dim OrientationTag As Object = imgMetadata.GetQuery("/app1/ifd/exif:{uint=274}")
 
                                             ' An absent tag comes back as Nothing, which converts
                                             ' to 0 here and so leaves orientation at 1. A value
                                             ' that cannot convert to Integer throws into the Catch
                                             ' below, and the bitmap is then not rotated.
-                                            Dim temporien As Integer = orientation0
+                                            Dim OrientationValue As Integer = OrientationTag
 
 
                                             ' Only EXIF orientations 2 to 8 change the bitmap. A
                                             ' value of 1, 0 or anything out of range leaves it as
                                             ' decoded.
-                                            If temporien >= 2 And temporien <= 8 Then
-                                                orientation = temporien
+                                            If OrientationValue >= 2 And OrientationValue <= 8 Then
+                                                orientation = OrientationValue
                                             End If
                                         End If
                                         Select Case orientation
@@ -278,8 +278,8 @@ Partial Public Class RVMain
                                     End Try
 
                                 Finally
-                                    If temptstream IsNot Nothing Then
-                                        temptstream.Dispose()
+                                    If BmpStream IsNot Nothing Then
+                                        BmpStream.Dispose()
                                     End If
                                 End Try
 
@@ -295,16 +295,16 @@ Partial Public Class RVMain
                         End Using
 
                     Catch ex As Exception
-                        LoadEr = True
+                        LoadFailed = True
                     End Try
                     ' Any exception on the WIC path discards its result and clears LoadedByDotNET
                     ' before FreeImage is tried. The FreeImage attempts also run when the
                     ' bit-depth test skipped WIC, because the handle is still null then.
-                    If LoadEr = True Then
+                    If LoadFailed = True Then
 
                         LoadedByDotNET = False
                         LoadFreeImage.SetNull()
-                        LoadEr = False
+                        LoadFailed = False
                         Pause(50)
                     End If
 
@@ -430,13 +430,13 @@ Partial Public Class RVMain
 
                                 ' TIFF and BMP take no colour conversion step, and the Bitmap is
                                 ' created with useIcm True.
-                                Dim temptstream As New MemoryStream
+                                Dim BmpStream As New MemoryStream
                                 Try
                                     Dim encoder = New BmpBitmapEncoder()
                                     encoder.Frames.Add(BitmapFrame.Create(UseBmp))
-                                    encoder.Save(temptstream)
+                                    encoder.Save(BmpStream)
                                     Dim Fbmp As Bitmap
-                                    Fbmp = New Bitmap(temptstream, True)
+                                    Fbmp = New Bitmap(BmpStream, True)
                                     LoadFreeImage = FreeImage.CreateFromBitmap(Fbmp)
                                     If Fbmp IsNot Nothing Then
                                         Fbmp.Dispose()
@@ -445,8 +445,8 @@ Partial Public Class RVMain
                                         srcStream.Dispose()
                                     End If
                                 Finally
-                                    If temptstream IsNot Nothing Then
-                                        temptstream.Dispose()
+                                    If BmpStream IsNot Nothing Then
+                                        BmpStream.Dispose()
                                     End If
                                 End Try
                             End If
@@ -458,13 +458,13 @@ Partial Public Class RVMain
                         End Using
 
                     Catch ex As Exception
-                        LoadEr = True
+                        LoadFailed = True
                     End Try
-                    If LoadEr = True Then
+                    If LoadFailed = True Then
 
                         LoadedByDotNET = False
                         LoadFreeImage.SetNull()
-                        LoadEr = False
+                        LoadFailed = False
                         Pause(50)
                     End If
 
@@ -574,13 +574,13 @@ Partial Public Class RVMain
 
                                 End If
 
-                                Dim temptstream As New MemoryStream
+                                Dim BmpStream As New MemoryStream
                                 Try
                                     Dim encoder = New BmpBitmapEncoder()
                                     encoder.Frames.Add(BitmapFrame.Create(UseBmp))
-                                    encoder.Save(temptstream)
+                                    encoder.Save(BmpStream)
                                     Dim Fbmp As Bitmap
-                                    Fbmp = New Bitmap(temptstream, True)
+                                    Fbmp = New Bitmap(BmpStream, True)
                                     LoadFreeImage = FreeImage.CreateFromBitmap(Fbmp)
                                     If Fbmp IsNot Nothing Then
                                         Fbmp.Dispose()
@@ -589,8 +589,8 @@ Partial Public Class RVMain
                                         srcStream.Dispose()
                                     End If
                                 Finally
-                                    If temptstream IsNot Nothing Then
-                                        temptstream.Dispose()
+                                    If BmpStream IsNot Nothing Then
+                                        BmpStream.Dispose()
                                     End If
                                 End Try
                             End If
@@ -602,13 +602,13 @@ Partial Public Class RVMain
                         End Using
 
                     Catch ex As Exception
-                        LoadEr = True
+                        LoadFailed = True
                     End Try
-                    If LoadEr = True Then
+                    If LoadFailed = True Then
 
                         LoadedByDotNET = False
                         LoadFreeImage.SetNull()
-                        LoadEr = False
+                        LoadFailed = False
                         Pause(50)
                     End If
 
@@ -710,34 +710,34 @@ Partial Public Class RVMain
 
                                 If framex.ColorContexts IsNot Nothing Then
                                     ' PNG converts into a Pbgra32 colour context with Bgra32
-                                    ' output, so alpha is carried through. It has no myfile2 flag,
+                                    ' output, so alpha is carried through. It has no ProfileConverted flag,
                                     ' so the Bitmap below always uses ICM.
                                     Dim myRGBColorContext = New ColorContext(PixelFormats.Pbgra32)
-                                    Dim myfile2Success As Boolean = False
-                                    Dim myfile2Error As Boolean = False
+                                    Dim ConvertSucceeded As Boolean = False
+                                    Dim ConvertFailed As Boolean = False
                                     Try
                                         Dim ColorConvertedBmp = New ColorConvertedBitmap(UseBmp, framex.ColorContexts(0), myRGBColorContext, System.Windows.Media.PixelFormats.Bgra32)
                                         ColorConvertedBmp.DestinationFormat = System.Windows.Media.PixelFormats.Pbgra32
                                         UseBmp = ColorConvertedBmp
                                         ColorConvertedBmp = Nothing
 
-                                        myfile2Success = True
+                                        ConvertSucceeded = True
                                     Catch ex As NotSupportedException
 
                                     Catch ex2 As System.IO.FileFormatException
-                                        myfile2Error = True
+                                        ConvertFailed = True
 
                                     End Try
 
                                 End If
 
-                                Dim temptstream As New MemoryStream
+                                Dim BmpStream As New MemoryStream
                                 Try
                                     Dim encoder = New BmpBitmapEncoder()
                                     encoder.Frames.Add(BitmapFrame.Create(UseBmp))
-                                    encoder.Save(temptstream)
+                                    encoder.Save(BmpStream)
                                     Dim Fbmp As Bitmap
-                                    Fbmp = New Bitmap(temptstream, True)
+                                    Fbmp = New Bitmap(BmpStream, True)
                                     LoadFreeImage = FreeImage.CreateFromBitmap(Fbmp)
                                     If Fbmp IsNot Nothing Then
                                         Fbmp.Dispose()
@@ -746,8 +746,8 @@ Partial Public Class RVMain
                                         srcStream.Dispose()
                                     End If
                                 Finally
-                                    If temptstream IsNot Nothing Then
-                                        temptstream.Dispose()
+                                    If BmpStream IsNot Nothing Then
+                                        BmpStream.Dispose()
                                     End If
                                 End Try
                             End If
@@ -759,13 +759,13 @@ Partial Public Class RVMain
                         End Using
 
                     Catch ex As Exception
-                        LoadEr = True
+                        LoadFailed = True
                     End Try
-                    If LoadEr = True Then
+                    If LoadFailed = True Then
 
                         LoadedByDotNET = False
                         LoadFreeImage.SetNull()
-                        LoadEr = False
+                        LoadFailed = False
                         Pause(50)
                     End If
 
@@ -933,13 +933,13 @@ Partial Public Class RVMain
 
                             End If
 
-                            Dim temptstream As New MemoryStream
+                            Dim BmpStream As New MemoryStream
                             Try
                                 Dim encoder = New BmpBitmapEncoder()
                                 encoder.Frames.Add(BitmapFrame.Create(bmpsrc))
-                                encoder.Save(temptstream)
+                                encoder.Save(BmpStream)
                                 Dim Fbmp As Bitmap
-                                Fbmp = New Bitmap(temptstream, True)
+                                Fbmp = New Bitmap(BmpStream, True)
                                 LoadFreeImage = FreeImage.CreateFromBitmap(Fbmp)
                                 If Fbmp IsNot Nothing Then
                                     Fbmp.Dispose()
@@ -948,8 +948,8 @@ Partial Public Class RVMain
                                     srcStream.Dispose()
                                 End If
                             Finally
-                                If temptstream IsNot Nothing Then
-                                    temptstream.Dispose()
+                                If BmpStream IsNot Nothing Then
+                                    BmpStream.Dispose()
                                 End If
                             End Try
                         End Using
