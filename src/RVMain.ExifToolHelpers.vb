@@ -71,7 +71,7 @@ Partial Public Class RVMain
     ''' Copies all of Source's tags with ExifTool into a new MIE file at SideCar; True when that
     ''' file exists afterwards.
     ''' </summary>
-    Public Function DoaSideCarFile(ByVal Source As String, ByVal SideCar As String) As Boolean
+    Public Function MakeSideCarFile(ByVal Source As String, ByVal SideCar As String) As Boolean
         Try
             Dim psi As New ProcessStartInfo(exiftoolPath, " -m -q -TagsFromFile " & DoubleQuoteString(Source) & " -all:all -icc_profile " & DoubleQuoteString(SideCar))
             psi.UseShellExecute = False

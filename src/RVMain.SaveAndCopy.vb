@@ -103,7 +103,6 @@ Partial Public Class RVMain
             Try
                 Try
                     Dim givenImage As FIBITMAP
-                    givenImage = New FIBITMAP
                     givenImage = LoadFreeImage(Nfilename, False)
 
                     ImageWidth = FreeImage.GetWidth(givenImage)
@@ -165,47 +164,48 @@ Partial Public Class RVMain
                     Try
                         ' Scale by the smaller of the two ratios so the picture fits inside the
                         ' bound and keeps its aspect ratio. Example: 4000x3000 with a 1024 bound
-                        ' gives PerpW 0.256 and PerpH 0.341, so 0.256 is used and the result is
+                        ' gives RatioW 0.256 and RatioH 0.341, so 0.256 is used and the result is
                         ' 1024x768. A picture smaller than the bound is enlarged: 500x400 becomes
                         ' 1024x819.
-                        Dim PerpW As Single = CSng(newWidth) / CSng(ImageWidth)
-                        Dim PerpH As Single = CSng(newheight) / CSng(Imageheight)
-                        Dim MaxPerp As Single
-                        Dim Bifact As Integer
+                        Dim RatioW As Single = CSng(newWidth) / CSng(ImageWidth)
+                        Dim RatioH As Single = CSng(newheight) / CSng(Imageheight)
+                        Dim FitRatio As Single
+                        Dim SizeFactor As Integer
 
-                        If PerpH < PerpW Then
-                            MaxPerp = PerpH
+                        If RatioH < RatioW Then
+                            FitRatio = RatioH
                         Else
-                            MaxPerp = PerpW
+                            FitRatio = RatioW
                         End If
-                        newWidth = CInt(ImageWidth * MaxPerp)
-                        newheight = CInt(Imageheight * MaxPerp)
-                        Bifact = 1
-                        ' Bifact stays 1 when any side is zero, so the ratio below is never taken
-                        ' with a zero divisor. The area products are Integer, which is enough for
-                        ' the 6000x6000 preset.
+                        newWidth = CInt(ImageWidth * FitRatio)
+                        newheight = CInt(Imageheight * FitRatio)
+                        SizeFactor = 1
+                        ' SizeFactor stays 1 when any side is zero, so the ratio below is never
+                        ' taken with a zero divisor. The area products are Integer, which is enough
+                        ' for the 6000x6000 preset.
                         If ImageWidth >= 1 And Imageheight >= 1 And newWidth >= 1 And newheight >= 1 Then
                             ' Compare the square roots of the two areas to get one size ratio.
-                            ' Bifact is that ratio rounded up, minus one. Example: 4000x3000 to
-                            ' 1024x768 gives 3465 and 887, a ratio of 3.9, so Bifact is 3. Bicubic
-                            ' is chosen only when the size changes by more than a factor of two.
-                            ' Equal sizes keep Bifact at 1.
-                            Dim Bifacth As Integer = Convert.ToInt32(System.Math.Ceiling(Math.Sqrt(newWidth * newheight) * 1))
-                            Dim Bifactori As Integer = Convert.ToInt32(System.Math.Ceiling(Math.Sqrt(ImageWidth * Imageheight) * 1))
-                            If Bifacth > Bifactori Then
+                            ' SizeFactor is that ratio rounded up, minus one. Example: 4000x3000
+                            ' to 1024x768 gives 3465 and 887, a ratio of 3.9, so SizeFactor is 3.
+                            ' Bicubic is chosen only when the size changes by more than a factor
+                            ' of two.
+                            ' Equal sizes keep SizeFactor at 1.
+                            Dim NewSide As Integer = Convert.ToInt32(System.Math.Ceiling(Math.Sqrt(newWidth * newheight)))
+                            Dim OriginalSide As Integer = Convert.ToInt32(System.Math.Ceiling(Math.Sqrt(ImageWidth * Imageheight)))
+                            If NewSide > OriginalSide Then
                                 ' When the size is kept, enlargement skips the ratio and leaves
-                                ' Bifact at 1, so Catmull-Rom is used.
+                                ' SizeFactor at 1, so Catmull-Rom is used.
                                 If SaveSize = "SizeNoResPixels" Then
                                     GoTo NoRes
                                 End If
-                                Bifact = Convert.ToInt32(System.Math.Ceiling(Bifacth / Bifactori * 1) - 1)
-                            ElseIf Bifactori > Bifacth Then
-                                Bifact = Convert.ToInt32(System.Math.Ceiling(Bifactori / Bifacth * 1) - 1)
+                                SizeFactor = Convert.ToInt32(System.Math.Ceiling(NewSide / OriginalSide) - 1)
+                            ElseIf OriginalSide > NewSide Then
+                                SizeFactor = Convert.ToInt32(System.Math.Ceiling(OriginalSide / NewSide) - 1)
                             End If
                         End If
 NoRes:
                         Dim MyFilter As FREE_IMAGE_FILTER
-                        If Bifact >= 2 Then
+                        If SizeFactor >= 2 Then
                             MyFilter = FREE_IMAGE_FILTER.FILTER_BICUBIC
                         Else
                             MyFilter = FREE_IMAGE_FILTER.FILTER_CATMULLROM
@@ -254,8 +254,8 @@ NoRes:
                 If Not ErrorOccurred Then
                     Dim SaveExt As String 'lcase pour les comparaisons plus loin
                     SaveExt = LCase(Path.GetExtension(saveFileDialog1.FileName))
-                    Dim Filemies2ToDelete As String
-                    Filemies2ToDelete = ""
+                    Dim SideCarToDelete As String
+                    SideCarToDelete = ""
                     ' When the picture is saved over its own file as JPG or TIF, its tags are
                     ' first copied into a .MIE sidecar, because the original is about to be
                     ' replaced and could no longer serve as the tag source. If the sidecar cannot
@@ -264,11 +264,11 @@ NoRes:
                     If saveFileDialog1.FileName = Nfilename AndAlso (SaveExt = ".jpg" Or SaveExt = ".tif") Then
                         Dim savefilePath As String
                         Dim savefileName As String
-                        savefilePath = System.IO.Path.GetDirectoryName(saveFileDialog1.FileName.ToString())
-                        savefileName = GetAvailableFileName(savefilePath, System.IO.Path.GetFileNameWithoutExtension(saveFileDialog1.FileName.ToString()), ".MIE")
-                        Filemies2ToDelete = Path.Combine(savefilePath, savefileName)
-                        If DoaSideCarFile(Nfilename, Filemies2ToDelete) = False Then
-                            Filemies2ToDelete = ""
+                        savefilePath = System.IO.Path.GetDirectoryName(saveFileDialog1.FileName)
+                        savefileName = GetAvailableFileName(savefilePath, System.IO.Path.GetFileNameWithoutExtension(saveFileDialog1.FileName), ".MIE")
+                        SideCarToDelete = Path.Combine(savefilePath, savefileName)
+                        If MakeSideCarFile(Nfilename, SideCarToDelete) = False Then
+                            SideCarToDelete = ""
                         End If
                     End If
                     Select Case SaveExt
@@ -338,19 +338,17 @@ NoRes:
                                     Try
                                         Dim myCommand As String
                                         myCommand = String.Empty
-                                        Dim StartPicItem As String = DoubleQuoteString(Nfilename.ToString())
+                                        Dim StartPicItem As String = DoubleQuoteString(Nfilename)
                                         Try
-                                            If Filemies2ToDelete <> "" Then
-                                                If File.Exists(Filemies2ToDelete) Then StartPicItem = DoubleQuoteString(Filemies2ToDelete)
+                                            If SideCarToDelete <> "" Then
+                                                If File.Exists(SideCarToDelete) Then StartPicItem = DoubleQuoteString(SideCarToDelete)
                                             End If
                                         Catch ex As Exception
                                         End Try
 
-                                        Dim DestPicItem As String = DoubleQuoteString(saveFileDialog1.FileName.ToString())
+                                        Dim DestPicItem As String = DoubleQuoteString(saveFileDialog1.FileName)
 
                                         Dim ExiftAdd As String
-                                        Dim ExiftAdd2ndPart As String = String.Empty
-                                        Dim ExiftAddtoCopy As String = String.Empty
                                         Dim ExiftAdd2OverWrite As String = ""
 
                                         ExiftAdd2OverWrite = " -all:Colorspace= -adobe:all= -icc_profile:all -exif:ExifImageWidth= -exif:ExifImageHeight= -EXIF:XResolution= -EXIF:YResolution= -EXIF:ResolutionUnit= " +
@@ -423,14 +421,14 @@ NoRes:
                                         Try
                                             Dim myCommand As String
                                             myCommand = String.Empty
-                                            Dim StartPicItem As String = DoubleQuoteString(Nfilename.ToString())
+                                            Dim StartPicItem As String = DoubleQuoteString(Nfilename)
                                             Try
-                                                If Filemies2ToDelete <> "" Then
-                                                    If File.Exists(Filemies2ToDelete) Then StartPicItem = DoubleQuoteString(Filemies2ToDelete)
+                                                If SideCarToDelete <> "" Then
+                                                    If File.Exists(SideCarToDelete) Then StartPicItem = DoubleQuoteString(SideCarToDelete)
                                                 End If
                                             Catch ex As Exception
                                             End Try
-                                            Dim DestPicItem As String = DoubleQuoteString(saveFileDialog1.FileName.ToString())
+                                            Dim DestPicItem As String = DoubleQuoteString(saveFileDialog1.FileName)
                                             Dim ExiftAddArgs As String = String.Empty
                                             Dim ExiftAdd2ndPart As String = String.Empty
                                             Dim ExiftAddtoCopy As String
@@ -517,9 +515,9 @@ NoRes:
                     ' The sidecar is removed after every format branch, whether or not exiftool
                     ' ran.
                     Try
-                        If Filemies2ToDelete <> "" Then
-                            If File.Exists(Filemies2ToDelete) Then
-                                Dim MyFileinfo As New FileInfo(Filemies2ToDelete)
+                        If SideCarToDelete <> "" Then
+                            If File.Exists(SideCarToDelete) Then
+                                Dim MyFileinfo As New FileInfo(SideCarToDelete)
                                 MyFileinfo.Delete()
                             End If
                         End If
