@@ -710,8 +710,8 @@ Partial Public Class RVMain
 
                                 If framex.ColorContexts IsNot Nothing Then
                                     ' PNG converts into a Pbgra32 colour context with Bgra32
-                                    ' output, so alpha is carried through. It has no ProfileConverted flag,
-                                    ' so the Bitmap below always uses ICM.
+                                    ' output, so alpha is carried through. It has no ProfileConverted
+                                    ' flag, so the Bitmap below always uses ICM.
                                     Dim myRGBColorContext = New ColorContext(PixelFormats.Pbgra32)
                                     Dim ConvertSucceeded As Boolean = False
                                     Dim ConvertFailed As Boolean = False

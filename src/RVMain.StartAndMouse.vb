@@ -325,8 +325,8 @@ Partial Public Class RVMain
 
                     ' Entries are compared to Nfilename as exact, case-sensitive strings, so
                     ' Nfilename must be spelled exactly as the list stores it or the wheel does
-                    ' nothing. Matching sets FoundCurrent, and the next pass loads the entry one step
-                    ' back.
+                    ' nothing. Matching sets FoundCurrent, and the next pass loads the entry one
+                    ' step back.
                     If Nfilename = ArrDirectoryFNames(c) And c <= FileCount - 1 Then
                         ' With LoopMode on the first entry, this wraps to the last one. For
                         ' example, [a,b,c] at a goes to c. With LoopMode off, the loop just runs
