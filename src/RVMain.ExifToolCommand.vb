@@ -20,12 +20,12 @@ Partial Public Class RVMain
         ' Every double quote is removed before the value is wrapped in quotes, so the path reaches
         ' the tool as a single quoted argument. An inner quote would end the quoted part early and
         ' split the path.
-        While FileName.Contains(ChrW(34))
-            FileName = FileName.Replace(ChrW(34), "")
+        While FileName.Contains(ControlChars.Quote)
+            FileName = FileName.Replace(ControlChars.Quote, "")
         End While
-        Dim QuotedFileName As String = ChrW(34) & FileName & ChrW(34)
-        While ExiftoolPath.Contains(ChrW(34))
-            ExiftoolPath = ExiftoolPath.Replace(ChrW(34), "")
+        Dim QuotedFileName As String = ControlChars.Quote & FileName & ControlChars.Quote
+        While ExiftoolPath.Contains(ControlChars.Quote)
+            ExiftoolPath = ExiftoolPath.Replace(ControlChars.Quote, "")
         End While
         ' Both checks use the paths without quotes, because File.Exists would not find a name that
         ' contains the quote characters.

@@ -42,7 +42,7 @@ Partial Public Class RVMain
     ''' Text without any double quote, wrapped in one pair of them, for a command line argument.
     ''' </summary>
     Public Function DoubleQuoteString(ByVal Text As String) As String
-        Return ChrW(34) & Text.Replace(ChrW(34), "") & ChrW(34)
+        Return ControlChars.Quote & Text.Replace(ControlChars.Quote, "") & ControlChars.Quote
     End Function
 
     ''' <summary>

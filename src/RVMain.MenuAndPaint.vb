@@ -189,8 +189,8 @@ Partial Public Class RVMain
 
 
         Try
-            ' Chr(13) puts the file name on its own line in the dialog.
-            msgboxanswer = MessageBox.Show("Delete" & Chr(13) & FileNam, "Confirm Delete", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation)
+            ' vbCr puts the file name on its own line in the dialog.
+            msgboxanswer = MessageBox.Show("Delete" & vbCr & FileNam, "Confirm Delete", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation)
             If msgboxanswer = Windows.Forms.DialogResult.No Then
                 Exit Sub
             End If
@@ -216,7 +216,7 @@ Partial Public Class RVMain
         Pause(300)
 
         If File.Exists(FileNam) Then
-            MsgBox("Could not delete" & Chr(13) & FileNam, MsgBoxStyle.Exclamation)
+            MsgBox("Could not delete" & vbCr & FileNam, MsgBoxStyle.Exclamation)
             DeleteFailed = True
         End If
 
@@ -483,20 +483,20 @@ Partial Public Class RVMain
 
 
     ''' <summary>
-    ''' Lines are joined with Chr(13) only, and RVInfoBox shows them as a modal dialog.
+    ''' Lines are joined with vbCr only, and RVInfoBox shows them as a modal dialog.
     ''' </summary>
     Public Sub ShowHelp()
         'help
         Try
             Dim helpmsg As String = ""
-            helpmsg = "Navigate with arrow, page or mousewheel-notch up/down." & Chr(13)
-            helpmsg = helpmsg & "ESC = Exit." & Chr(13)
-            helpmsg = helpmsg & "DEL = Delete Image" & Chr(13)
-            helpmsg = helpmsg & "Ctrl + C = Copy Image." & Chr(13)
-            helpmsg = helpmsg & "Ctrl + S = Save Image As." & Chr(13)
-            helpmsg = helpmsg & "F2 = Info (This Info)" & Chr(13)
-            helpmsg = helpmsg & "F5 = Refresh" & Chr(13)
-            helpmsg = helpmsg & "F8 = Change Filename color (7 colors)." & Chr(13)
+            helpmsg = "Navigate with arrow, page or mousewheel-notch up/down." & vbCr
+            helpmsg = helpmsg & "ESC = Exit." & vbCr
+            helpmsg = helpmsg & "DEL = Delete Image" & vbCr
+            helpmsg = helpmsg & "Ctrl + C = Copy Image." & vbCr
+            helpmsg = helpmsg & "Ctrl + S = Save Image As." & vbCr
+            helpmsg = helpmsg & "F2 = Info (This Info)" & vbCr
+            helpmsg = helpmsg & "F5 = Refresh" & vbCr
+            helpmsg = helpmsg & "F8 = Change Filename color (7 colors)." & vbCr
             helpmsg = helpmsg & "F12 = Toggle fileinfo/metadata window."
 
             Dim infomsg As New RVInfoBox(helpmsg, "OK")
@@ -578,7 +578,7 @@ Partial Public Class RVMain
                         ' An empty ExifTool result leaves Metainfo empty, so the fallback below
                         ' runs and appends this note to the basic file info.
                         If StatusBarString = "" Then
-                            metamsg = "---- ExifTool - No useful metadata found ----" & Chr(13) & Chr(10)
+                            metamsg = "---- ExifTool - No useful metadata found ----" & vbCrLf
                         Else
                             Me.Metainfo = StatusBarString
                             Try
@@ -608,7 +608,7 @@ Partial Public Class RVMain
                     Me.Metainfo = GetFileInfo(FileNam)
                     If Me.ArrMetainfoFNAME.Contains(FileNam) = False And Me.Metainfo <> "" Then
                         If metamsg <> "" Then
-                            Me.Metainfo = Metainfo & Chr(13) & metamsg
+                            Me.Metainfo = Metainfo & vbCr & metamsg
                         End If
 
                         'MAKE SURE THAT THE THREAD IS NOT WORKING
@@ -634,7 +634,7 @@ Partial Public Class RVMain
     Private Sub MetadataRemToolStripMenuItemALL_Click(sender As System.Object, e As System.EventArgs) Handles MetadataRemToolStripMenuItemALL.Click
 
         Dim msgboxanswer As DialogResult
-        msgboxanswer = MessageBox.Show("Remove Metadata From:" & Chr(13) & Me.Nfilename & Chr(13) & Chr(13) & "NOTE:" & Chr(13) & "This might not remove all the metadata from TIFF-based RAW file such as DNG, CR2, NEF, etc. The orientation of some images may change." & Chr(13) & Chr(13) & "The ICC Profile and The JPEG APP14 are also deleted this may affect the image appearance.", "Confirm Remove Metadata", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
+        msgboxanswer = MessageBox.Show("Remove Metadata From:" & vbCr & Me.Nfilename & vbCr & vbCr & "NOTE:" & vbCr & "This might not remove all the metadata from TIFF-based RAW file such as DNG, CR2, NEF, etc. The orientation of some images may change." & vbCr & vbCr & "The ICC Profile and The JPEG APP14 are also deleted this may affect the image appearance.", "Confirm Remove Metadata", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
         If msgboxanswer = Windows.Forms.DialogResult.No Then
             Exit Sub
         End If
@@ -692,7 +692,7 @@ Partial Public Class RVMain
     Private Sub MetadataRemToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles MetadataRemToolStripMenuItem.Click
 
         Dim msgboxanswer As DialogResult
-        msgboxanswer = MessageBox.Show("Remove Metadata From:" & Chr(13) & Me.Nfilename & Chr(13) & Chr(13) & "NOTE:" & Chr(13) & "This might not remove all the metadata from TIFF-based RAW file such as DNG, CR2, NEF, etc. The orientation of some images may change." & Chr(13) & Chr(13) & "Also, The ICC Profile and The JPEG APP14 are not deleted since they may affect the image appearance if deleted.", "Confirm Remove Metadata", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
+        msgboxanswer = MessageBox.Show("Remove Metadata From:" & vbCr & Me.Nfilename & vbCr & vbCr & "NOTE:" & vbCr & "This might not remove all the metadata from TIFF-based RAW file such as DNG, CR2, NEF, etc. The orientation of some images may change." & vbCr & vbCr & "Also, The ICC Profile and The JPEG APP14 are not deleted since they may affect the image appearance if deleted.", "Confirm Remove Metadata", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
         If msgboxanswer = Windows.Forms.DialogResult.No Then
             Exit Sub
         End If
